@@ -286,14 +286,11 @@ namespace SPOrganizer.Tests
         {
             SPList tasks = Team.Lists["Tasks"];
             SPListItem task = tasks.Items.Cast<SPListItem>().First();
-            SPList upload = Team.Lists[Team.Lists.Add("DORNEMEXLibrary", "", SPListTemplateType.DocumentLibrary)];
-            upload.RootFolder.Files.Add("DORNEMEXImport.xlsx", Sheet.Xlsx(new[] { "URL", "Assigned To", "Department", "Due Date" },
-                new[] { "/team/" + task.Url, "STANDIN\\alice", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "Nowhere", "" }), true);
-            // The service decodes the caller's login as a claim to name the users (a claims web application's login).
-            Farm.Proxy.ImportMetadata(Team.Site.ID, Team.ID, "i:0#.w|STANDIN\\administrator");
-            upload.Delete();
+            // The page hands the caller's login (a claims login) to the service, which names the users with its issuer.
+            Farm.Open<ImportMetadataPage>("/team" + Layouts + "ImportMetadata.aspx").Import(Sheet.Xlsx(new[] { "URL", "Assigned To", "Department", "Due Date" },
+                new[] { "/team/" + task.Url, "STANDIN\\alice", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "Nowhere", "" }));
             task = tasks.GetItemById(task.ID);
-            Assert.Equal("alice", new SPFieldUserValueCollection(Team, Convert.ToString(task["AssignedTo"]))[0].User.LoginName.Split('\\').Last().ToLower());
+            Assert.Equal("i:0#.w|STANDIN\\alice", new SPFieldUserValueCollection(Team, Convert.ToString(task["AssignedTo"]))[0].User.LoginName);
             Assert.Equal(new DateTime(2025, 3, 4), Convert.ToDateTime(task["DueDate"]).Date);
             // "Nowhere" matches no department: every item's lookup is emptied, none points elsewhere.
             Assert.All(tasks.Items.Cast<SPListItem>(), i => Assert.Empty(new SPFieldLookupValueCollection(Convert.ToString(i["Department"]))));

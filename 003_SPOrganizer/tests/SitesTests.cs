@@ -183,16 +183,16 @@ namespace SPOrganizer.Tests
             string src = Source();
             FromSource(src).Tick(src + "/team", src + "/team/sub").NewSite("new" + name, "STANDIN\\alice").Copy();
             SPSite copy = Site("/sites/new" + name);
-            Assert.Equal("STANDIN\\alice", copy.Owner.LoginName);
+            Assert.Equal("i:0#.w|STANDIN\\alice", copy.Owner.LoginName);
             SPWeb team = copy.OpenWeb("/sites/new" + name + "/team"), sub = copy.OpenWeb("/sites/new" + name + "/team/sub");
             Assert.Equal(new[] { "Collect requirements", "Plan launch", "Review budget" }, team.Lists["Tasks"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
             Assert.Contains("Links", Titles(team));
             Assert.NotNull(team.Lists["Tasks"].Views["Open"]);
             Assert.NotNull(team.AvailableContentTypes["Project Task"].FieldLinks[team.AvailableFields.GetFieldByInternalName("Phase").Id]);
-            Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "STANDIN\\carol");
+            Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "i:0#.w|STANDIN\\carol");
             // The group is made in the service call (its default user is the calling request's user) and its members come along.
             Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.Name == "Team Members");
-            Assert.Contains(copy.RootWeb.SiteGroups["Team Members"].Users.Cast<SPUser>(), u => u.LoginName == "STANDIN\\alice");
+            Assert.Contains(copy.RootWeb.SiteGroups["Team Members"].Users.Cast<SPUser>(), u => u.LoginName == "i:0#.w|STANDIN\\alice");
             SPListItem plan = sub.Lists["Documents"].Items.Cast<SPListItem>().Single();
             Assert.Equal(2, plan.Versions.Count);
             Assert.Equal("second", Encoding.UTF8.GetString(plan.File.OpenBinary()));
@@ -208,7 +208,7 @@ namespace SPOrganizer.Tests
             page.Copy();
             Assert.Equal(new[] { "sub", "team" }, dest.RootWeb.Webs.Select(w => w.Name).OrderBy(n => n));
             Assert.Equal(new[] { "Documents" }, Titles(dest.RootWeb.Webs["sub"]));
-            Assert.DoesNotContain(dest.RootWeb.Webs["team"].RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "STANDIN\\carol");
+            Assert.DoesNotContain(dest.RootWeb.Webs["team"].RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "i:0#.w|STANDIN\\carol");
         }
 
         [Fact]

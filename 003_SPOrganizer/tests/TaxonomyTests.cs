@@ -145,8 +145,8 @@ namespace SPOrganizer.Tests
             Reply edit = Host.Send(Pages + "EditTaxonomyGroups.aspx?MMSGroupTypeFirstSelected=" + Store);
             List<string> groups = Enumerable.Range(0, 50).Select(r => Value(edit, r, "txtGroupName")).TakeWhile(n => n != null).ToList();
             Assert.DoesNotContain("Unticked", groups);
-            Assert.Equal("STANDIN\\alice;", Value(edit, groups.IndexOf("Finance"), "txtMembers"));
-            Assert.Equal("STANDIN\\bob;STANDIN\\carol;", Value(edit, groups.IndexOf("Finance"), "txtContributors"));
+            Assert.Equal("i:0#.w|STANDIN\\alice;", Value(edit, groups.IndexOf("Finance"), "txtMembers"));
+            Assert.Equal("i:0#.w|STANDIN\\bob;i:0#.w|STANDIN\\carol;", Value(edit, groups.IndexOf("Finance"), "txtContributors"));
             Assert.Contains("Taxonomy Groups|Finance|Success|Term group created.", Audit());
         }
 
@@ -164,7 +164,7 @@ namespace SPOrganizer.Tests
             }).Location);
             page = Host.Send(url);
             Assert.Equal("Contracts and law", Value(page, row, "txtGroupDescription"));
-            Assert.Equal("STANDIN\\carol;", Value(page, row, "txtMembers"));
+            Assert.Equal("i:0#.w|STANDIN\\carol;", Value(page, row, "txtMembers"));
             Assert.Contains("Edit MMS|Legal Affairs|Successfull operation.|MMS has been edited.", Audit());
         }
 
@@ -183,7 +183,7 @@ namespace SPOrganizer.Tests
 
             string edit = Pages + "EditTermSets.aspx?smd=" + Store + "|" + group;
             page = Host.Send(edit);
-            Assert.Equal(new[] { "Cost Lines", "Lines", "STANDIN\\alice", "STANDIN\\bob;STANDIN\\carol;", "Open", null },
+            Assert.Equal(new[] { "Cost Lines", "Lines", "i:0#.w|STANDIN\\alice", "i:0#.w|STANDIN\\bob;i:0#.w|STANDIN\\carol;", "Open", null },
                 new[] { "txtName", "txtDescription", "txtOwner", "txtStakeholders", "rdbSubmission", "chkTags" }.Select(c => Value(page, 0, c)));
             Assert.Equal(Done, Post(edit, page, new Dictionary<string, string>
                 { { Row(0, "chkTerm"), "on" }, { Row(0, "txtName"), "Cost Centres" }, { Row(0, "rdbSubmission"), "Closed" }, { Row(0, "chkTags"), "on" }, { "btnEditGroup", "Save" } }).Location);
@@ -285,7 +285,7 @@ namespace SPOrganizer.Tests
             page.Paste();
             Term copied = target.TermSets["Kept"].Terms["Parent"].Terms["Child"];
             Assert.Equal("deep", copied.GetDescription(1033));
-            Assert.Equal("STANDIN\\alice", target.TermSets["Kept"].Owner);
+            Assert.Equal("i:0#.w|STANDIN\\alice", target.TermSets["Kept"].Owner);
             Assert.NotNull(archive.TermSets["Kept"]);  // a copy leaves the source
 
             // Move a term under another term set: it leaves its old place.

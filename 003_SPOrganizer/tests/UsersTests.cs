@@ -148,20 +148,20 @@ namespace SPOrganizer.Tests
 
             var page = Farm.Open<UserMigrationPage>(Layouts + "UserMigration.aspx");
             page.Choose("Migration Source", "Migration Target");
-            Assert.Equal(new[] { "STANDIN\\alice", "STANDIN\\bob" }, page.Listed.OrderBy(n => n));
-            page.Migrate(false, "STANDIN\\alice");  // copy: alice in both
-            Assert.Equal(new[] { "STANDIN\\alice", "STANDIN\\bob" }, Members("Migration Source"));
-            Assert.Equal(new[] { "STANDIN\\alice" }, Members("Migration Target"));
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice", "i:0#.w|STANDIN\\bob" }, page.Listed.OrderBy(n => n));
+            page.Migrate(false, "i:0#.w|STANDIN\\alice");  // copy: alice in both
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice", "i:0#.w|STANDIN\\bob" }, Members("Migration Source"));
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice" }, Members("Migration Target"));
 
             page = Farm.Open<UserMigrationPage>(Layouts + "UserMigration.aspx");
             page.Choose("Migration Source", "Migration Target");
-            page.Migrate(true, "STANDIN\\bob");  // move: bob leaves the source
-            Assert.Equal(new[] { "STANDIN\\alice" }, Members("Migration Source"));
-            Assert.Equal(new[] { "STANDIN\\alice", "STANDIN\\bob" }, Members("Migration Target"));
+            page.Migrate(true, "i:0#.w|STANDIN\\bob");  // move: bob leaves the source
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice" }, Members("Migration Source"));
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice", "i:0#.w|STANDIN\\bob" }, Members("Migration Target"));
 
             List<ActivityLogs> log = Farm.Proxy.GetActivityLogEntries("All", null);
-            Assert.Contains(log, a => a.ActionName == "UserMigrateCopy" && a.ObjectName == "STANDIN\\alice" && a.OldValue == "Migration Source" && a.NewValue == "Migration Target" && a.Status == "Success");
-            Assert.Contains(log, a => a.ActionName == "UserMigrateMove" && a.ObjectName == "STANDIN\\bob" && a.Status == "Success");
+            Assert.Contains(log, a => a.ActionName == "UserMigrateCopy" && a.ObjectName == "i:0#.w|STANDIN\\alice" && a.OldValue == "Migration Source" && a.NewValue == "Migration Target" && a.Status == "Success");
+            Assert.Contains(log, a => a.ActionName == "UserMigrateMove" && a.ObjectName == "i:0#.w|STANDIN\\bob" && a.Status == "Success");
         }
 
         [Fact]
@@ -187,15 +187,15 @@ namespace SPOrganizer.Tests
             string location = HttpContext.Current.Response.RedirectLocation;
             var page = Farm.Open<UserRemovalPage>(Layouts + "userremoval.aspx");
             page.Open(location.Substring(location.IndexOf("?Id=") + 4));
-            Assert.Equal(new[] { "STANDIN\\alice" }, page.Listed);  // dave is disabled too, but no user of the site
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\alice" }, page.Listed);  // dave is disabled too, but no user of the site
 
             page = Farm.Open<UserRemovalPage>(Layouts + "userremoval.aspx");
             page.Open(Save(ADQueryOptions.DeletedUser));
-            Assert.Equal(new[] { "STANDIN\\carol" }, page.Listed);
-            page.Remove("STANDIN\\carol");
+            Assert.Equal(new[] { "i:0#.w|STANDIN\\carol" }, page.Listed);
+            page.Remove("i:0#.w|STANDIN\\carol");
             SPWeb web = Portal.RootWeb;
-            Assert.DoesNotContain(web.AllUsers.Cast<SPUser>(), u => u.LoginName == "STANDIN\\carol");
-            Assert.DoesNotContain("STANDIN\\carol", Members("Portal Visitors"));
+            Assert.DoesNotContain(web.AllUsers.Cast<SPUser>(), u => u.LoginName == "i:0#.w|STANDIN\\carol");
+            Assert.DoesNotContain("i:0#.w|STANDIN\\carol", Members("Portal Visitors"));
             Assert.Contains(Farm.Proxy.GetActivityLogEntries("All", null), a => a.ActionName == global::SPOrganizer.Layouts.sporganizer.Constants.UserListActionUser && a.Status == "Success");
         }
 
@@ -250,8 +250,8 @@ namespace SPOrganizer.Tests
             Portal.RootWeb.EnsureUser("STANDIN\\dave");
             var page = Farm.Open<UserRemovalPage>(Layouts + "userremoval.aspx");
             page.Open(Save(ADQueryOptions.AllUsers));
-            Assert.DoesNotContain("STANDIN\\dave", page.Listed);
-            Assert.Contains("STANDIN\\bob", page.Listed);
+            Assert.DoesNotContain("i:0#.w|STANDIN\\dave", page.Listed);
+            Assert.Contains("i:0#.w|STANDIN\\bob", page.Listed);
         }
     }
 }

@@ -338,7 +338,7 @@ namespace SPOrganizer.Common.Model.Tests
 
             SPSite site = new SPSite(create.SiteColl("archive", source, app.Id, app.ContentDatabases[0].Id, "STANDIN\\carol"));
             Assert.Equal(app.Url + "sites/archive", site.Url);
-            Assert.Equal("STANDIN\\carol", site.Owner.LoginName);
+            Assert.Equal("i:0#.w|STANDIN\\carol", site.Owner.LoginName);
 
             int databases = app.ContentDatabases.Count;
             site = new SPSite(create.CDatabase(source, "records", app.Id));

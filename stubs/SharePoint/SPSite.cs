@@ -248,7 +248,7 @@ namespace Microsoft.SharePoint
             if (u != null) return u;
             var known = SPFarm.Local == null ? null : SPFarm.Local.KnownUsers.FirstOrDefault(k => string.Equals(k.Login, login, StringComparison.OrdinalIgnoreCase) || string.Equals(SPUser.Normalize(k.Login), login, StringComparison.OrdinalIgnoreCase));
             if (known == null && login.IndexOf('\\') < 0 && login.IndexOf('|') < 0) throw new SPException("The user does not exist or is not unique.");
-            u = new SPUser(site, site.C.nextPrincipalId++, known != null ? known.Login : login, known != null ? known.Name : login.Substring(login.LastIndexOf('\\') + 1), known != null ? known.Email : "") { Sid = known == null ? null : known.Sid };
+            u = new SPUser(site, site.C.nextPrincipalId++, known != null ? known.Login : (login.IndexOf('\\') >= 0 ? "i:0#.w|" + login : login), known != null ? known.Name : login.Substring(login.LastIndexOf('\\') + 1), known != null ? known.Email : "") { Sid = known == null ? null : known.Sid };
             site.C.principals.Add(u);
             return u;
         }

@@ -65,7 +65,7 @@ namespace Microsoft.SharePoint
         public SPUser this[int index] { get { return users[index]; } }
         public SPUser this[string loginName] { get { var u = users.FirstOrDefault(x => string.Equals(SPUser.Normalize(x.LoginName), SPUser.Normalize(loginName), StringComparison.OrdinalIgnoreCase)); if (u == null) throw new SPException("User cannot be found."); return u; } }
         public SPUser GetByID(int id) { var u = users.FirstOrDefault(x => x.ID == id); if (u == null) throw new SPException("User cannot be found."); return u; }
-        public SPUserCollection GetCollection(string[] loginNames) { return new SPUserCollection(web, users.Where(u => loginNames.Any(n => string.Equals(n.Trim(), u.LoginName, StringComparison.OrdinalIgnoreCase))).ToList()); }
+        public SPUserCollection GetCollection(string[] loginNames) { return new SPUserCollection(web, users.Where(u => loginNames.Any(n => string.Equals(SPUser.Normalize(n.Trim()), SPUser.Normalize(u.LoginName), StringComparison.OrdinalIgnoreCase))).ToList()); }
         public SPUser GetByEmail(string email) { var u = users.FirstOrDefault(x => string.Equals(x.Email, email, StringComparison.OrdinalIgnoreCase)); if (u == null) throw new SPException("User cannot be found."); return u; }
         public void Add(string loginName, string email, string name, string notes)
         {
