@@ -54,6 +54,7 @@ namespace SPOrganizer.Layouts.sporganizer
         {
             Uri server = new Uri(Path);
             LdapConnection connection = new LdapConnection();
+            GC.SuppressFinalize(connection);
             try
             {
                 connection.Connect(server.Host, server.Port > 0 ? server.Port : 389);
@@ -64,8 +65,9 @@ namespace SPOrganizer.Layouts.sporganizer
             {
                 throw new COMException(e.Message, unchecked((int)0x80070000) | e.ResultCode);
             }
-            // No Disconnect: closing the socket under Novell's reader thread raises ObjectDisposedException there (Mono),
-            // which ends the process; the directory closes idle connections itself (idletimeout in slapd.sh).
+            // No Disconnect, and none from the finalizer: closing the socket under Novell's reader thread raises
+            // ObjectDisposedException or NullReferenceException there (Mono), which ends the process; the directory closes
+            // idle connections itself (idletimeout in slapd.sh).
         }
     }
 
