@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Runtime.InteropServices;
+using System.ServiceModel;
 using Microsoft.SharePoint;
 using Microsoft.SharePoint.Administration;
 using Microsoft.SharePoint.Utilities;
@@ -85,12 +86,18 @@ namespace DORNEMEX.Service
 
         /// <summary>
         /// WCF makes a new instance for each call, which holds no farm state; the persisted
-        /// application (the first one of the service, as GetProxy takes the first proxy) gives the
-        /// database.
+        /// application whose endpoint the call came in on (its id is in the endpoint's path) gives
+        /// the database, and the first one of the service outside a call.
         /// </summary>
         private static string ConnectionString
         {
-            get { return common.GetApplications<DORNEMEXServiceApplication, DORNEMEXService>().First().Database.DatabaseConnectionString; }
+            get
+            {
+                OperationContext call = OperationContext.Current;
+                string path = call == null ? null : call.EndpointDispatcher.EndpointAddress.Uri.AbsolutePath;
+                IEnumerable<DORNEMEXServiceApplication> applications = common.GetApplications<DORNEMEXServiceApplication, DORNEMEXService>();
+                return (applications.FirstOrDefault(a => a.Uri.AbsolutePath == path) ?? applications.First()).Database.DatabaseConnectionString;
+            }
         }
 
         #region ISPOrganizerContract

@@ -60,7 +60,7 @@ namespace DORNEMEX.Service.Tests
 
         public DORNEMEXServiceApplication Application
         {
-            get { Assert.NotNull(Proxy); return SPFarm.Local.Services.SelectMany(s => s.Applications).OfType<DORNEMEXServiceApplication>().Single(); }
+            get { Assert.NotNull(Proxy); return SPFarm.Local.Services.SelectMany(s => s.Applications).OfType<DORNEMEXServiceApplication>().Single(a => a.Name == ApplicationName); }
         }
 
         public void Dispose()

@@ -11,6 +11,7 @@ using DORNEMEX.Service.Layouts.DORNEMEX.Service;
 using DORNEMEX.Service.Metadata;
 using Microsoft.SharePoint;
 using Microsoft.SharePoint.Administration;
+using SharePoint.Host;
 using Xunit;
 
 namespace DORNEMEX.Service.Tests
@@ -91,12 +92,20 @@ namespace DORNEMEX.Service.Tests
         }
 
         [Fact]
-        public void WriteToErrorLogStoresTheError()
+        public void WriteToErrorLogStoresTheErrorInTheDatabaseOfTheProxysApplication()
         {
-            Guid site = Guid.NewGuid();
+            Guid site = Guid.NewGuid(), other = Guid.NewGuid();
+            Func<Guid, string> error = id => "SELECT Errormessage FROM [dbo].[ErrorLoggings] WHERE SiteId = '" + id + "' AND Modulename = 'ExportTermStore' AND Functionname = 'Export'";
             farm.Proxy.WriteToErrorLog(site, "ExportTermStore", "Export", "Term set not found");
-            Assert.Equal("Term set not found", Scalar(farm.Application.Database.DatabaseConnectionString,
-                "SELECT Errormessage FROM [dbo].[ErrorLoggings] WHERE SiteId = '" + site + "' AND Modulename = 'ExportTermStore' AND Functionname = 'Export'"));
+            Assert.Equal("Term set not found", Scalar(farm.Application.Database.DatabaseConnectionString, error(site)));
+            // A second application's proxy, bound to its own endpoint, writes into that application's database alone.
+            Assert.Equal("", new CreatePage().Ok("Archive Records"));
+            FarmBoot.OpenEndpoints();
+            SPFarm.Local.ServiceProxies.GetValue<DORNEMEXServiceProxy>().ApplicationProxies.GetValue<DORNEMEXServiceApplicationProxy>("Archive Records")
+                .WriteToErrorLog(other, "ExportTermStore", "Export", "Archive error");
+            var archive = SPFarm.Local.Services.SelectMany(s => s.Applications).OfType<DORNEMEXServiceApplication>().Single(a => a.Name == "Archive Records");
+            Assert.Equal("Archive error", Scalar(archive.Database.DatabaseConnectionString, error(other)));
+            Assert.Null(Scalar(farm.Application.Database.DatabaseConnectionString, error(other)));
         }
 
         [Fact]

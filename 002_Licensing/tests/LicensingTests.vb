@@ -19,6 +19,7 @@ Public Class LicensingTests
     Private Const Version As String = "2.2.0.0"
     Private Const Scheme As String = "USE_CONFIG_PASSWORD"
     Private Const ForeignKey As String = "QUJDREVGR0hJSktMTU5PUA=="
+    Private Const ForeignUnblocked As String = "QUJDREVGR0hJSktMTU5PUFFSU1RVVldYWVowMTIzNDU2Nzg5IQ=="   ' 37 bytes: no whole number of AES blocks
 
     Private ReadOnly appPath As String = Path.Combine(Path.GetTempPath(), "licensing-tests-" & Guid.NewGuid().ToString("N"))
 
@@ -62,6 +63,7 @@ Public Class LicensingTests
     <InlineData("", "")>
     <InlineData("not a record", ForeignKey)>
     <InlineData(ForeignKey, "not a record")>
+    <InlineData(ForeignKey, ForeignUnblocked)>
     Public Sub WebEvaluation_OfStoredTexts_IsRefused(ByVal cfg As String, ByVal lic As String)
         Dim e As Fennodex_LicWebEvaluation = NewWebEvaluation()
         e.GetNthDay()

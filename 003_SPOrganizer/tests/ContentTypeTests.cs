@@ -199,15 +199,19 @@ namespace SPOrganizer.Tests
             var page = Pages.Open<CreatorPage>("ContentTypeCreator.aspx");
             Pages.Raise(page, "Page_Load");
             Pages.Raise(page, "btnAddNewRow_OnClick");
-            Assert.Equal(2, page.Grid.Rows.Count);
+            Pages.Raise(page, "btnAddNewRow_OnClick");
+            Assert.Equal(3, page.Grid.Rows.Count);
             page.Row(0, "Project Document", "Documents of projects", "Document", null);
             page.Row(1, "Contract", "", "Item", "Legal");
+            page.Row(2, "", "", "Item", null);  // no name: refused, and audited as an error
             Pages.Raise(page, "btnCreateCtype_OnClick");
 
             SPContentType document = Root.ContentTypes["Project Document"], contract = Root.ContentTypes["Contract"];
             Assert.Equal(new[] { "Document", "List Content Types", "Documents of projects", "Item", "Legal" },
                 new[] { document.Parent.Name, document.Group, document.Description, contract.Parent.Name, contract.Group });
             Assert.Equal(2, Log("ContentTypeCreate").Count(e => e.Status == "Success"));
+            Assert.Contains(Log("ContentTypeCreate"), e => e.Status == "Error" && e.Remarks == "The content type name cannot be empty.");
+            Assert.DoesNotContain(Root.ContentTypes.Cast<SPContentType>(), t => t.Name == "");
         }
 
         [Fact]
@@ -289,7 +293,7 @@ namespace SPOrganizer.Tests
                 if (choice == "Kit")
                 {
                     page.ShowPage(1);
-                    Assert.Equal(new[] { "Delta" }, page.Grid.Rows.Cast<GridViewRow>().Select(r => r.Cells[0].Text));
+                    Assert.Equal(new[] { "Beta", "Gamma", "Delta" }, page.Grid.Rows.Cast<GridViewRow>().Select(r => r.Cells[0].Text));  // after Item's Content Type, Title and Alpha
                 }
                 else Assert.Equal(5, page.Grid.Columns.Count);  // field, content type, type, required, default
             }
@@ -299,7 +303,7 @@ namespace SPOrganizer.Tests
             export.Choice.Items.Add("Kit");
             export.fldname = "Kit.xlsx";
             Pages.Raise(export, "btnExport_Click");
-            Assert.Equal(new[] { "FieldName", "Alpha", "Beta", "Gamma", "Delta" }, Sheet(download).Select(r => r[0]));
+            Assert.Equal(new[] { "FieldName", "Content Type", "Title", "Alpha", "Beta", "Gamma", "Delta" }, Sheet(download).Select(r => r[0]));
             Assert.Contains("Kit.xlsx", download.Headers["Content-Disposition"]);
         }
 

@@ -342,9 +342,12 @@ namespace SPOrganizer.Tests
         {
             string suffix = versioning.ToString();
             SPList dest = NewList(Root, "Ledger" + suffix, new[] { "rent", "100" });
-            NewList(Team, "Costs" + suffix, new[] { "rent", "150" }, new[] { "power", "30" }, new[] { "tax", "5" });
+            SPList costs = NewList(Team, "Costs" + suffix, new[] { "rent", "150" }, new[] { "power", "30" }, new[] { "tax", "5" });
+            costs.Fields.Add("Cost", SPFieldType.Number, false); costs.DefaultView.ViewFields.Add("Cost"); costs.DefaultView.Update();
+            foreach (SPListItem i in costs.Items) { i["Cost"] = i["Amount"]; i.Update(); }
             Farm.Open<MergeListsPage>(Layouts + "MergeLists.aspx").Merge("", "Ledger" + suffix, "/team", new[] { "Costs" + suffix },
-                new[] { "Title=Title", "Amount=Amount" }, versioning, "Title", new FilterRow("Amount", "Geq", "30"));
+                new[] { "Title=Title", "Cost=Amount" }, versioning, "Title", new FilterRow("Amount", "Geq", "30"));
+            Assert.False(dest.Fields.ContainsField("Cost"));  // mapped to Amount, not made anew
             var rows = dest.Items.Cast<SPListItem>().Select(i => i["Title"] + "=" + i["Amount"]).OrderBy(s => s).ToList();
             Assert.Contains("power=30", rows);
             Assert.DoesNotContain(rows, r => r.StartsWith("tax"));  // filtered out

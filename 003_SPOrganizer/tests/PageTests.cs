@@ -40,6 +40,7 @@ namespace SPOrganizer.Tests
         public List<ActivityLogs> Entries { get { return (List<ActivityLogs>)grdViewActivity.DataSource; } }
         public void ShowAll() { rdbMyActions.Checked = false; ActionOption_CheckedChanged(rdbMyActions, EventArgs.Empty); }
         public void ShowPage(int index) { grdViewActivity_PageIndexChanging(grdViewActivity, new GridViewPageEventArgs(index)); }
+        public void RestoreHistory() { ImageButton1_OnClick(this, EventArgs.Empty); }
     }
 
     public sealed class RecycledItemsLogPage : RecycledItemsLog
@@ -125,6 +126,8 @@ namespace SPOrganizer.Tests
             Assert.Equal(2, page.Grid.Rows.Count);
             page.ShowAll();
             Assert.Contains(page.Entries, e => e.Author == other);
+            page.RestoreHistory();  // the history of what can be restored: the recycled items log
+            Assert.EndsWith("/_layouts/sporganizer/RecycledItemsLog.aspx", page.Response.RedirectLocation);
         }
 
         [Fact]

@@ -97,10 +97,11 @@ namespace SPOrganizer.Tests
             drpdestSite_SelectedIndexChanged(drpDestSite, EventArgs.Empty);
             return this;
         }
-        public CopySitesPage NewSite(string title, string owner)
+        public CopySitesPage NewSite(string title, string owner, string database)
         {
             rdbExistingSite.Checked = false; rdbNewSite.Checked = true; rdbNewSite_CheckedChanged(rdbNewSite, EventArgs.Empty);
             txtnewsitecolltitle.Text = title; txtsitecollOwner.Text = owner;
+            drpContentDatabases.SelectedValue = drpContentDatabases.Items.FindByText(database).Value;
             return this;
         }
         public CopySitesPage Options(bool hierarchy, int versioning) { rdbSiteHierarchyYes.Checked = hierarchy; RadioButtonList1.SelectedIndex = versioning; return this; }
@@ -129,7 +130,7 @@ namespace SPOrganizer.Tests
         public void Create() { btnCreate_OnClick(btnCreate, EventArgs.Empty); }
     }
 
-    public class SitesTests : IClassFixture<Farm>
+    public class SitesTests : IClassFixture<Farm>, IClassFixture<Host>
     {
         const string Layouts = "/_layouts/15/sporganizer/";
         static SPSite Portal { get { return SPWebService.ContentService.WebApplications.Cast<SPWebApplication>().First(a => a.Sites.Count > 1).Sites[0]; } }
@@ -158,6 +159,11 @@ namespace SPOrganizer.Tests
             team.ContentTypes.Add(type);
             type.FieldLinks.Add(new SPFieldLink(team.Fields.GetFieldByInternalName("Phase")));
             type.Update();
+            team.Fields.AddFieldAsXml("<Field Type=\"Text\" Name=\"Priority\" DisplayName=\"Priority\" Group=\"Projects\" />");
+            var review = new SPContentType(team.AvailableContentTypes["Item"], team.ContentTypes, "Project Review");
+            team.ContentTypes.Add(review);
+            review.FieldLinks.Add(new SPFieldLink(team.Fields.GetFieldByInternalName("Priority")));
+            review.Update();
             SPList tasks = team.Lists[team.Lists.Add("Tasks", "", SPListTemplateType.Tasks)];
             tasks.Views.Add("Open", new System.Collections.Specialized.StringCollection { "Title" }, "<Where><IsNotNull><FieldRef Name=\"Title\" /></IsNotNull></Where>", 30, true, false);
             foreach (var t in new[] { "Collect requirements", "Review budget", "Plan launch" }) { SPListItem i = tasks.AddItem(); i["Title"] = t; i.Update(); }
@@ -181,14 +187,17 @@ namespace SPOrganizer.Tests
         public void CopyToANewSiteCollectionKeepsHierarchyAndCopiesTypesListsItemsVersionsViewsPermissions()
         {
             string src = Source();
-            FromSource(src).Tick(src + "/team", src + "/team/sub").NewSite("new" + name, "STANDIN\\alice").Copy();
+            Farm.Open<ContentDatabasePage>(Layouts + "CreateContentDatabase.aspx").Create(Portal.WebApplication.Id.ToString(), "WSS_Content_Lab" + name, 10, 20);
+            FromSource(src).Tick(src + "/team", src + "/team/sub").NewSite("new" + name, "STANDIN\\alice", "WSS_Content_Lab" + name).Copy();
             SPSite copy = Site("/sites/new" + name);
+            Assert.Equal("WSS_Content_Lab" + name, copy.ContentDatabase.Name);
             Assert.Equal("i:0#.w|STANDIN\\alice", copy.Owner.LoginName);
             SPWeb team = copy.OpenWeb("/sites/new" + name + "/team"), sub = copy.OpenWeb("/sites/new" + name + "/team/sub");
             Assert.Equal(new[] { "Collect requirements", "Plan launch", "Review budget" }, team.Lists["Tasks"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
             Assert.Contains("Links", Titles(team));
             Assert.NotNull(team.Lists["Tasks"].Views["Open"]);
             Assert.NotNull(team.AvailableContentTypes["Project Task"].FieldLinks[team.AvailableFields.GetFieldByInternalName("Phase").Id]);
+            Assert.NotNull(team.AvailableContentTypes["Project Review"].FieldLinks[team.AvailableFields.GetFieldByInternalName("Priority").Id]);
             Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "i:0#.w|STANDIN\\carol");
             // The group is made in the service call (its default user is the calling request's user) and its members come along.
             Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.Name == "Team Members");
@@ -273,6 +282,8 @@ namespace SPOrganizer.Tests
             SPContentDatabase db = app.ContentDatabases.Cast<SPContentDatabase>().Single(d => d.Name == "WSS_Content_" + name);
             Assert.Equal(1500, db.WarningSiteCount);
             Assert.Equal(3000, db.MaximumSiteCount);
+            Farm.Open<ContentDatabasePage>(Layouts + "CreateContentDatabase.aspx").Create(app.Id.ToString(), "", 1500, 3000);
+            Assert.DoesNotContain(app.ContentDatabases.Cast<SPContentDatabase>(), d => d.Name == "");
         }
 
         [Fact]
@@ -286,6 +297,14 @@ namespace SPOrganizer.Tests
             Assert.Equal(int.Parse(page.Port), new Uri(app.Url).Port);
             Assert.Equal("SharePoint - " + page.Port, app.ApplicationPoolName);
             Assert.StartsWith("WSS_Content_", app.ContentDatabases.Cast<SPContentDatabase>().Single().Name);
+            // Made through the host on the port the page proposes, it is served there at once (no site collection yet: not found).
+            string url = Host.Web + Layouts + "CreateNewWebApplication.aspx";
+            Reply form = Host.Send(url, "STANDIN\\administrator");
+            var fields = System.Text.RegularExpressions.Regex.Matches(form.Body, "value=\"([^\"]*)\" name=\"(txt\\w+)\"").Cast<System.Text.RegularExpressions.Match>()
+                .ToDictionary(m => m.Groups[2].Value, m => HttpUtility.HtmlDecode(m.Groups[1].Value));
+            Assert.Equal(302, Host.Send(url, "STANDIN\\administrator", new Dictionary<string, string>(form.Hidden.Concat(fields).ToDictionary(f => f.Key, f => f.Value))
+                { { "drpServiceAccounts", "STANDIN\\administrator" }, { "btnCreate", "OK" } }).Status);
+            Assert.Equal(404, Host.Send("http://127.0.0.1:" + fields["txtPortNumber"] + "/").Status);
         }
     }
 }

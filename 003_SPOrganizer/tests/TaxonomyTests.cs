@@ -141,10 +141,14 @@ namespace SPOrganizer.Tests
             Assert.Equal("STANDIN\\bob;STANDIN\\carol", Value(page, 0, "TaxonomyContributor"));
             Assert.Equal("", Value(page, 1, "GroupName"));
             Assert.Equal(Done, Post(url, page, new Dictionary<string, string> { { Row(0, "SelectColumn"), "on" }, { Row(1, "GroupName"), "Unticked" }, { "btnCreateTaxGroup", "Create" } }).Location);
+            // A ticked blank name is refused by the store, and the row's failure is audited.
+            Post(url, Host.Send(url), new Dictionary<string, string> { { Row(0, "SelectColumn"), "on" }, { Row(0, "GroupName"), "   " }, { "btnCreateTaxGroup", "Create" } });
+            Assert.Contains(Audit(), e => e.StartsWith("Taxonomy Groups||") && e.EndsWith("The group name cannot be empty."));
 
             Reply edit = Host.Send(Pages + "EditTaxonomyGroups.aspx?MMSGroupTypeFirstSelected=" + Store);
             List<string> groups = Enumerable.Range(0, 50).Select(r => Value(edit, r, "txtGroupName")).TakeWhile(n => n != null).ToList();
             Assert.DoesNotContain("Unticked", groups);
+            Assert.DoesNotContain("", groups);
             Assert.Equal("i:0#.w|STANDIN\\alice;", Value(edit, groups.IndexOf("Finance"), "txtMembers"));
             Assert.Equal("i:0#.w|STANDIN\\bob;i:0#.w|STANDIN\\carol;", Value(edit, groups.IndexOf("Finance"), "txtContributors"));
             Assert.Contains("Taxonomy Groups|Finance|Success|Term group created.", Audit());

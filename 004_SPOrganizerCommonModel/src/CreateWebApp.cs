@@ -109,8 +109,6 @@ namespace SPOrganizer.Common.Model
                         LoggingService.LogError(Resources.DORNEMEX_GroupName, ex.Message);
                     }
                 }
-                // The matching content database is found and kept, but the site below is added
-                // through webapp.Sites and does not use it.
                 foreach (SPContentDatabase cdb in webapp.ContentDatabases)
                 {
                     try
@@ -128,7 +126,7 @@ namespace SPOrganizer.Common.Model
 
                 // The owner is the ensured user passed in, not the caller, unlike the other two
                 // creation methods.
-                tsite = webapp.Sites.Add(Resources.Site_Url + sitecolltitle, sitecolltitle, "", srcsite.RootWeb.Language,
+                tsite = content.Sites.Add(Resources.Site_Url + sitecolltitle, sitecolltitle, "", srcsite.RootWeb.Language,
                     srcsite.RootWeb.WebTemplate, user.LoginName, user.Name, user.Email);
             }
             catch (Exception ex)

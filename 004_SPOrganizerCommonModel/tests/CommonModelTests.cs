@@ -148,6 +148,8 @@ namespace SPOrganizer.Common.Model.Tests
             rows = Sheet(specific.FilePath, "DORNEMEX Export");
             Assert.Equal(new[] { "List Settings And Content Properties", "Status", "Budget" }, rows[0]);
             Assert.Contains(rows, r => r[1] == "Planned" && r[2] == "48000");
+            // The audit names the exported list by its folder URL.
+            Assert.Contains(web.Site.Url + "/Lists/Projects", Query("SELECT Url FROM AuditObjects WHERE Type = @p0", "Export"));
             foreach (var e in new[] { common, all, specific }) File.Delete(e.FilePath);
         }
 

@@ -26,6 +26,7 @@ namespace SharePoint.Host
             HttpApplication.RegisterModule(typeof(BasicUser));
             Listen(Settings.WebPort, false);
             Listen(Settings.AdminPort, true);
+            Settings.WebApplicationProvisioned += url => Listen(new Uri(url).Port, false);
             return string.Format("SharePoint host ready: web http://127.0.0.1:{0}/_layouts/15/  central administration http://127.0.0.1:{1}/  services http://127.0.0.1:{2}/  trace {3}",
                 Settings.WebPort, Settings.AdminPort, Settings.ServicePort, Path.GetFullPath(Settings.TraceLog));
         }

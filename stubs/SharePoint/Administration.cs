@@ -534,6 +534,7 @@ namespace Microsoft.SharePoint.Administration
         public SPContentDatabase this[Guid id] { get { return Items.FirstOrDefault(d => d.Id == id); } }
         public SPContentDatabase Add(string databaseServer, string databaseName, string databaseUsername, string databasePassword, int warningSiteCount, int maximumSiteCount, int status)
         {
+            if (string.IsNullOrWhiteSpace(databaseName)) throw new ArgumentException("The database name cannot be empty.");
             var db = new SPContentDatabase(databaseName, app) { Username = databaseUsername, Password = databasePassword, WarningSiteCount = warningSiteCount, MaximumSiteCount = maximumSiteCount };
             db.Update();
             return db;
@@ -555,6 +556,7 @@ namespace Microsoft.SharePoint.Administration
         public Uri GetResponseUri(SPUrlZone zone, string path) { return new Uri(new Uri(url), path); }
         public SPFeatureCollection Features { get; } = new SPFeatureCollection();
         public string ApplicationPoolName { get; set; }
+        public override void Provision() { base.Provision(); Settings.OnProvisioned(url); }
         public SPPrefixCollection Prefixes { get { return new SPPrefixCollection(siteList.Select(s => new Uri(s.url).AbsolutePath.Trim('/')).Distinct().Select(p => new SPPrefix(p, SPPrefixType.ExplicitInclusion))); } }
     }
     public enum SPPrefixType { ExplicitInclusion = 0, WildcardInclusion = 1 }

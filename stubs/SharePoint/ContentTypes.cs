@@ -73,6 +73,10 @@ namespace Microsoft.SharePoint
             add(SPBuiltInContentTypeId.Task, "Task", new string[0]);
             add(SPBuiltInContentTypeId.Issue, "Issue", new string[0]);
             add(SPBuiltInContentTypeId.Discussion, "Discussion", new[] { "Body" });
+            // The root web holds the site columns that the built-in content types link.
+            var linked = c.All.SelectMany(t => t.links.All.Select(l => l.Name)).ToList();
+            foreach (var x in SPList.BuiltInFields(SPBaseType.DiscussionBoard).Select(System.Xml.Linq.XElement.Parse).Where(x => linked.Contains((string)x.Attribute("Name"))))
+                web.Fields.AddSchema(x, false);
         }
 
         public SPContentTypeId Id { get; private set; }
@@ -170,6 +174,7 @@ namespace Microsoft.SharePoint
         }
         public SPContentType Add(SPContentType contentType)
         {
+            if (string.IsNullOrWhiteSpace(contentType.Name)) throw new SPException("The content type name cannot be empty.");
             if (All.Any(t => string.Equals(t.Name, contentType.Name, StringComparison.OrdinalIgnoreCase)))
                 throw new SPException("A duplicate content type \"" + contentType.Name + "\" was found.");
             if (List == null)

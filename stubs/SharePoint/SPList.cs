@@ -76,7 +76,7 @@ namespace Microsoft.SharePoint
             v.ViewFields.Add(BaseType == SPBaseType.DocumentLibrary ? "LinkFilename" : "LinkTitle");
         }
 
-        static IEnumerable<string> BuiltInFields(SPBaseType type)
+        internal static IEnumerable<string> BuiltInFields(SPBaseType type)
         {
             Func<string, string, string, string> f = (name, t, extra) => string.Format("<Field ID=\"{0}\" Name=\"{1}\" StaticName=\"{1}\" DisplayName=\"{2}\" Type=\"{3}\" FromBaseType=\"TRUE\" {4}/>",
                 SPBuiltInFieldId.For(name).ToString("B"), name, Display(name), t, extra);
@@ -136,6 +136,7 @@ namespace Microsoft.SharePoint
 
         public Guid ID { get; internal set; }
         public string Title { get; set; }
+        public override string ToString() { return Title; }
         public string Description { get; set; }
         public SPWeb ParentWeb { get { return web; } }
         public string ParentWebUrl { get { return web.ServerRelativeUrl; } }
@@ -532,6 +533,7 @@ namespace Microsoft.SharePoint
         internal readonly SPWeb web; internal readonly SPList list; internal readonly string url; internal bool missing;
         internal SPFolder(SPWeb web, SPList list, string url) { this.web = web; this.list = list; this.url = url.Trim('/'); }
         public string Url { get { return url; } }
+        public override string ToString() { return url; }
         public string Name { get { return url.Substring(url.LastIndexOf('/') + 1); } }
         public string ServerRelativeUrl { get { return web.path + "/" + url; } }
         public bool Exists { get { return !missing && (list == null || url == list.rootUrl || Item != null); } }

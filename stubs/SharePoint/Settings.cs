@@ -14,6 +14,10 @@ namespace Microsoft.SharePoint.StandIn
         public static int AdminPort { get { return int.Parse(Env("SP_ADMIN_PORT", "8081")); } }
         public static string TraceLog { get { return Path.GetFullPath(Env("SP_TRACE_LOG", Path.Combine(".data", "trace.log"))); } }
 
+        /// <summary>Called with a web application's URL when it is provisioned: the host serves its port from then on.</summary>
+        public static event Action<string> WebApplicationProvisioned;
+        internal static void OnProvisioned(string url) { var handler = WebApplicationProvisioned; if (handler != null) handler(url); }
+
         public static string ConnectionString(string database)
         {
             return "Data Source=" + SqlAddress + ";Initial Catalog=" + database + ";User ID=sa;Password=standin";

@@ -71,6 +71,7 @@ namespace Microsoft.SharePoint.Taxonomy
         public Group CreateGroup(string name) { return CreateGroup(name, Guid.NewGuid()); }
         public Group CreateGroup(string name, Guid id)
         {
+            if (string.IsNullOrWhiteSpace(name)) throw new ArgumentException("The group name cannot be empty.");
             if (groups.Any(g => string.Equals(g.Name, name, StringComparison.OrdinalIgnoreCase))) throw new TermStoreOperationException("A group named \"" + name + "\" already exists.");
             var g2 = new Group(this, id, name);
             groups.Add(g2);

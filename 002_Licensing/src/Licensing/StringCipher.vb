@@ -24,7 +24,7 @@ Namespace Licensing
             End Using
         End Function
 
-        ''' <summary>A text that is no record under this key (empty, not Base64, or not decrypting) gives "".</summary>
+        ''' <summary>A text that is no record under this key (empty, not Base64, no whole number of blocks, or not decrypting) gives "".</summary>
         Public Function Decrypt(ByVal strText As String) As String
             If strText = "" Then Return ""
             Try
@@ -32,7 +32,7 @@ Namespace Licensing
                 Using dec As ICryptoTransform = m_Aes.CreateDecryptor()
                     Return Encoding.UTF8.GetString(dec.TransformFinalBlock(data, 0, data.Length))
                 End Using
-            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is CryptographicException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is CryptographicException OrElse TypeOf ex Is ArgumentException
                 Return ""
             End Try
         End Function

@@ -138,7 +138,7 @@ namespace SPOrganizer.Layouts.sporganizer
 
         protected void ImageButton1_OnClick(object sender, EventArgs e)
         {
-            SPUtility.Redirect("/_layouts/sporganizer/restorehistory.aspx", SPRedirectFlags.Static | SPRedirectFlags.UseSource | SPRedirectFlags.Trusted, this.Context);
+            SPUtility.Redirect(ApplicationConstants.RECYCLELOGAPPPAGE, SPRedirectFlags.Static | SPRedirectFlags.UseSource | SPRedirectFlags.Trusted, this.Context);
         }
     }
 

@@ -15,6 +15,7 @@ namespace SPOrganizer.Layouts.sporganizer
         internal static string asv() { return string.Empty; }
         internal static string asw() { return string.Empty; }
         internal static string asx() { return string.Empty; }
+        internal static string asy() { return string.Empty; }
         internal static string ή() { return string.Empty; }
         internal static string ο() { return string.Empty; }
         internal static string υ() { return string.Empty; }
