@@ -37,6 +37,28 @@ namespace SPOrganizer.Tests
                     .ToDictionary(m => m.Groups[1].Value, m => HttpUtility.HtmlDecode(m.Groups[2].Value));
             }
         }
+
+        /// <summary>The values a browser posts back: the hidden fields, text boxes, ticked boxes and radios, and selected options.</summary>
+        public Dictionary<string, string> Form(Dictionary<string, string> changes)
+        {
+            var form = new Dictionary<string, string>(Hidden);
+            foreach (Match m in Regex.Matches(Body, "<input ([^>]*)>"))
+            {
+                string a = m.Groups[1].Value, name = Attr(a, "name"), type = Attr(a, "type") ?? "text";
+                if (name == null || type == "hidden" || type == "submit" || type == "file") continue;
+                if (type == "text") form[name] = HttpUtility.HtmlDecode(Attr(a, "value") ?? "");
+                else if (a.Contains("checked=")) form[name] = Attr(a, "value") ?? "on";
+            }
+            foreach (Match m in Regex.Matches(Body, "<select name=\"([^\"]*)\"[^>]*>(.*?)</select>", RegexOptions.Singleline))
+            {
+                MatchCollection options = Regex.Matches(m.Groups[2].Value, "<option (selected=\"selected\" )?value=\"([^\"]*)\"");
+                Match chosen = options.Cast<Match>().FirstOrDefault(o => o.Groups[1].Success) ?? options.Cast<Match>().FirstOrDefault();
+                if (chosen != null) form[m.Groups[1].Value] = chosen.Groups[2].Value;
+            }
+            foreach (var c in changes) { if (c.Value == null) form.Remove(c.Key); else form[c.Key] = c.Value; }
+            return form;
+        }
+        static string Attr(string attributes, string name) { Match m = Regex.Match(attributes, "\\b" + name + "=\"([^\"]*)\""); return m.Success ? m.Groups[1].Value : null; }
     }
 
     /// <summary>The host program on its own ports and data folder, with a service application made in Central Administration.</summary>

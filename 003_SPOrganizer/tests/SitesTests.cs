@@ -299,12 +299,9 @@ namespace SPOrganizer.Tests
             Assert.StartsWith("WSS_Content_", app.ContentDatabases.Cast<SPContentDatabase>().Single().Name);
             // Made through the host on the port the page proposes, it is served there at once (no site collection yet: not found).
             string url = Host.Web + Layouts + "CreateNewWebApplication.aspx";
-            Reply form = Host.Send(url, "STANDIN\\administrator");
-            var fields = System.Text.RegularExpressions.Regex.Matches(form.Body, "value=\"([^\"]*)\" name=\"(txt\\w+)\"").Cast<System.Text.RegularExpressions.Match>()
-                .ToDictionary(m => m.Groups[2].Value, m => HttpUtility.HtmlDecode(m.Groups[1].Value));
-            Assert.Equal(302, Host.Send(url, "STANDIN\\administrator", new Dictionary<string, string>(form.Hidden.Concat(fields).ToDictionary(f => f.Key, f => f.Value))
-                { { "drpServiceAccounts", "STANDIN\\administrator" }, { "btnCreate", "OK" } }).Status);
-            Assert.Equal(404, Host.Send("http://127.0.0.1:" + fields["txtPortNumber"] + "/").Status);
+            Dictionary<string, string> form = Host.Send(url, "STANDIN\\administrator").Form(new Dictionary<string, string> { { "btnCreate", "OK" } });
+            Assert.Equal(302, Host.Send(url, "STANDIN\\administrator", form).Status);
+            Assert.Equal(404, Host.Send("http://127.0.0.1:" + form["txtPortNumber"] + "/").Status);
         }
     }
 }

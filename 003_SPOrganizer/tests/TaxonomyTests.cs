@@ -77,30 +77,9 @@ namespace SPOrganizer.Tests
         static readonly string Pages = Host.Web + "/_layouts/15/sporganizer/";
         static readonly string Done = Host.Web + "/_layouts/sporganizer/termstoremanagement.aspx";
 
-        /// <summary>The values a browser posts back: the hidden fields, text boxes, ticked boxes and radios, and selected options.</summary>
-        static Dictionary<string, string> Form(Reply page, Dictionary<string, string> changes)
-        {
-            var form = new Dictionary<string, string>(page.Hidden);
-            foreach (Match m in Regex.Matches(page.Body, "<input ([^>]*)>"))
-            {
-                string a = m.Groups[1].Value, name = Attr(a, "name"), type = Attr(a, "type") ?? "text";
-                if (name == null || type == "hidden" || type == "submit" || type == "file") continue;
-                if (type == "text") form[name] = HttpUtility.HtmlDecode(Attr(a, "value") ?? "");
-                else if (a.Contains("checked=")) form[name] = Attr(a, "value") ?? "on";
-            }
-            foreach (Match m in Regex.Matches(page.Body, "<select name=\"([^\"]*)\"[^>]*>(.*?)</select>", RegexOptions.Singleline))
-            {
-                MatchCollection options = Regex.Matches(m.Groups[2].Value, "<option (selected=\"selected\" )?value=\"([^\"]*)\"");
-                Match chosen = options.Cast<Match>().FirstOrDefault(o => o.Groups[1].Success) ?? options.Cast<Match>().FirstOrDefault();
-                if (chosen != null) form[m.Groups[1].Value] = chosen.Groups[2].Value;
-            }
-            foreach (var c in changes) { if (c.Value == null) form.Remove(c.Key); else form[c.Key] = c.Value; }
-            return form;
-        }
-        static string Attr(string attributes, string name) { Match m = Regex.Match(attributes, "\\b" + name + "=\"([^\"]*)\""); return m.Success ? m.Groups[1].Value : null; }
-        static Reply Post(string url, Reply page, Dictionary<string, string> changes) { return Host.Send(url, null, Form(page, changes)); }
+        static Reply Post(string url, Reply page, Dictionary<string, string> changes) { return Host.Send(url, null, page.Form(changes)); }
         static string Row(int row, string control) { return "SPGridView1$ctl" + (row + 2).ToString("00") + "$" + control; }
-        static string Value(Reply page, int row, string control) { string v; return Form(page, new Dictionary<string, string>()).TryGetValue(Row(row, control), out v) ? v : null; }
+        static string Value(Reply page, int row, string control) { string v; return page.Form(new Dictionary<string, string>()).TryGetValue(Row(row, control), out v) ? v : null; }
         static string Id(Reply page, string text) { return Regex.Match(page.Body, "value=\"([0-9a-f-]{36})\">" + Regex.Escape(text) + "<").Groups[1].Value; }
         static List<string> Options(Reply page) { return Regex.Matches(page.Body, "<option[^>]*>([^<]*)<").Cast<Match>().Select(m => HttpUtility.HtmlDecode(m.Groups[1].Value)).ToList(); }
 
