@@ -138,16 +138,17 @@ namespace DORNEMEX.Service
         private string GetEndpointConfigName(Uri address)
         {
             // Only http and https addresses are accepted. Any other scheme throws
-            // NotSupportedException before a factory or channel is created. This method also
-            // stores the resolved name in _endpointConfigName.
+            // NotSupportedException before a factory or channel is created. GetChannel stores the
+            // resolved name in _endpointConfigName once the matching factory is created.
+            string name;
             if (address.Scheme == System.Uri.UriSchemeHttp)
-                this._endpointConfigName = "http";
+                name = "http";
             else if (address.Scheme == System.Uri.UriSchemeHttps)
-                this._endpointConfigName = "https";
+                name = "https";
             else
                 throw new NotSupportedException("UnSupported endpoint address.");
 
-            return this._endpointConfigName;
+            return name;
         }
 
         /// <summary>
@@ -197,6 +198,7 @@ namespace DORNEMEX.Service
                             using (_channelFactory) { }
                         }
                         _channelFactory = CreateChannelFactory<ISPOrganizerContract>(endpointConfigName);
+                        _endpointConfigName = endpointConfigName;
                     }
                 }
                 finally
@@ -217,8 +219,8 @@ namespace DORNEMEX.Service
                 // in PutChannel.
                 Monitor.Enter(_channelCache, ref lockTakenChannelCache);
 
-                // Every entry is dequeued and closed, and the local reference is cleared after
-                // each one. The queue is empty when this loop ends.
+                // Entries are dequeued until an opened channel to this address is found, which is
+                // reused. Other entries are closed and the local reference is cleared.
                 while (_channelCache.Count > 0)
                 {
                     channel = _channelCache.Dequeue();
@@ -226,11 +228,12 @@ namespace DORNEMEX.Service
                     IChannel ichannel = channel as IChannel;
                     if (ichannel != null)
                     {
-                        // If a cached channel state is opened, 
-                        // set the cached channel flag.
-                        if (ichannel.State == CommunicationState.Opened)
+                        // If a cached channel state is opened and it goes to the address
+                        // the load balancer chose, set the cached channel flag.
+                        if (ichannel.State == CommunicationState.Opened && ((IClientChannel)channel).RemoteAddress.Uri == address)
                         {
                             cachedChannel = true;
+                            break;
                         }
 
                         // close the dequeued channel
