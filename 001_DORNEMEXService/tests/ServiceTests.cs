@@ -171,6 +171,14 @@ namespace DORNEMEX.Service.Tests
             Assert.DoesNotContain(site.RecycleBin.Cast<SPRecycleBinItem>(), r => r.Title == "Shared Documents");
             Assert.Contains(farm.Proxy.GetRecycledItemsLogEntries(site.ID), e => e.ListId == projects);
             Assert.Contains(farm.Proxy.GetDeletedItemsLogEntries(site.ID), e => e.ListId == documents);
+
+            // A list that is not there fails alone: the list after it in the batch is still recycled and recorded.
+            Guid leftovers = web.Lists.Add("Leftovers", "", SPListTemplateType.GenericList);
+            farm.Proxy.DeleteLists(new ListsCleanupDetails { IsDelete = false, Lists = new List<ListRemoval> {
+                new ListRemoval { SiteId = site.ID, WebId = web.ID, ListId = Guid.NewGuid() },
+                new ListRemoval { SiteId = site.ID, WebId = web.ID, ListId = leftovers } } }, "STANDIN\bob");
+            Assert.Null(web.Lists.TryGetList("Leftovers"));
+            Assert.Contains(farm.Proxy.GetRecycledItemsLogEntries(site.ID), e => e.ListId == leftovers);
         }
 
         [Fact]

@@ -127,7 +127,7 @@ namespace DORNEMEX.Service.DataContext
         {
             SPSite site = null;
             SPWeb web = null;
-            SPList list;
+            SPList list = null;
             string remarks;
             ItemCleanUp removingListDetails = new ItemCleanUp();
 
@@ -151,12 +151,9 @@ namespace DORNEMEX.Service.DataContext
             }
             catch (Exception ex)
             {
-                // Repeats the lookups to build the error remark; if those lookups caused the
-                // failure, the catch throws as well.
-                site = new SPSite(cleanupList.SiteId);
-                web = site.AllWebs[cleanupList.WebId];
-                list = web.Lists[cleanupList.ListId];
-                removingListDetails.Remarks = "The list " + list.Title + " from the web " + web.Title + " is not deleted due to " + ex.Message;
+                // Builds the error remark from the titles found, or from the requested ids where
+                // the lookups themselves caused the failure.
+                removingListDetails.Remarks = "The list " + (list != null ? list.Title : cleanupList.ListId.ToString()) + " from the web " + (web != null ? web.Title : cleanupList.WebId.ToString()) + " is not deleted due to " + ex.Message;
                 removingListDetails.Status = "Error";
                 LoggingService.LogError("SPIOService", ex.Message);
             }
@@ -203,7 +200,7 @@ namespace DORNEMEX.Service.DataContext
         {
             SPSite site = null;
             SPWeb web = null;
-            SPList list;
+            SPList list = null;
             string remarks;
             ItemCleanUp removingListDetails = new ItemCleanUp();
 
@@ -225,10 +222,7 @@ namespace DORNEMEX.Service.DataContext
             }
             catch (Exception ex)
             {
-                site = new SPSite(cleanupList.SiteId);
-                web = site.AllWebs[cleanupList.WebId];
-                list = web.Lists[cleanupList.ListId];
-                removingListDetails.Remarks = "The list " + list.Title + " from the web " + web.Title + " is not deleted due to " + ex.Message;
+                removingListDetails.Remarks = "The list " + (list != null ? list.Title : cleanupList.ListId.ToString()) + " from the web " + (web != null ? web.Title : cleanupList.WebId.ToString()) + " is not deleted due to " + ex.Message;
                 removingListDetails.Status = "Error";
                 LoggingService.LogError("SPIOService", ex.Message);
             }
