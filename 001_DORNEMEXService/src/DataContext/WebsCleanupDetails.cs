@@ -101,12 +101,14 @@ namespace DORNEMEX.Service.DataContext
             }
             catch (Exception ex)
             {
-                // Needs a site; if creating SPSite was what failed, site is still null here and
-                // the catch throws.
-                web = site.AllWebs[webDetail.WebId];
-                item.Remarks = "The web " + web.Title + " is not deleted due to " + ex.Message;
-                item.Status = "Error";
+                // Needs a site and a web that still exists; otherwise only the error is logged.
                 LoggingService.LogError("SPIOService", ex.Message);
+                if (site != null && isWebExists(webDetail.WebId, site))
+                {
+                    web = site.AllWebs[webDetail.WebId];
+                    item.Remarks = "The web " + web.Title + " is not deleted due to " + ex.Message;
+                }
+                item.Status = "Error";
             }
             finally
             { 
@@ -177,12 +179,18 @@ namespace DORNEMEX.Service.DataContext
 
         private bool isWebExists(Guid WebId, SPSite site)
         {
-            // Opening each web to compare ids means that every opened web except the match is left
-            // undisposed.
-            using (SPWeb web = site.AllWebs.FirstOrDefault(item => item.ID == WebId))
+            // Each web is opened to compare ids and disposed straight after.
+            foreach (SPWeb web in site.AllWebs)
             {
-                return web != null ? true : false;
+                using (web)
+                {
+                    if (web.ID == WebId)
+                    {
+                        return true;
+                    }
+                }
             }
+            return false;
         }
     }
 }
