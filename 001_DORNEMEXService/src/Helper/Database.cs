@@ -85,8 +85,8 @@ namespace DORNEMEX.Service.Helper
         internal static void ProvisionDatabase(SPDatabaseParameters databaseParameters, DORNEMEXServiceApplication app, out DORNEMEXDatabase serviceAppDB)
         {
             // Reuses the application's database if it has one. A new database is provisioned only
-            // when there is none and parameters were given. Provisioning errors are logged, not
-            // thrown, so serviceAppDB may still be set to a half-created object.
+            // when there is none and parameters were given. Provisioning errors are logged and
+            // then rethrown to the caller.
             serviceAppDB = ((null != app) ? app.Database : null);
             if (serviceAppDB == null && null != databaseParameters)
                 {
@@ -100,17 +100,20 @@ namespace DORNEMEX.Service.Helper
                     {
                        DORNEMEX.Service.Logging.LoggingService.LogError("SPIOService",
                             ex.Message);
+                        throw;
                         
                     }
                     catch (SPUncleanDatabaseException edse)
                     {
                        DORNEMEX.Service.Logging.LoggingService.LogError("SPIOService",
                             edse.Message);
+                        throw;
                     }
                     catch (Exception ee)
                     {
                         DORNEMEX.Service.Logging.LoggingService.LogError("SPIOService",
                             ee.Message);
+                        throw;
                     }
                 }
             }
