@@ -168,6 +168,8 @@ namespace SPOrganizer.Tests
             tasks.Views.Add("Open", new System.Collections.Specialized.StringCollection { "Title" }, "<Where><IsNotNull><FieldRef Name=\"Title\" /></IsNotNull></Where>", 30, true, false);
             foreach (var t in new[] { "Collect requirements", "Review budget", "Plan launch" }) { SPListItem i = tasks.AddItem(); i["Title"] = t; i.Update(); }
             team.Lists.Add("Links", "", SPListTemplateType.Links);
+            SPList survey = team.Lists[team.Lists.Add("Feedback", "", SPListTemplateType.Survey)];
+            foreach (var t in new[] { "Yes", "No" }) { SPListItem i = survey.AddItem(); i["Title"] = t; i.Update(); }
             SPWeb sub = team.Webs.Add("sub", "Sub Site", "", 1033, "STS#0", false, false);
             SPList docs = sub.Lists[sub.Lists.Add("Documents", "", SPListTemplateType.DocumentLibrary)];
             docs.EnableVersioning = true; docs.Update();
@@ -188,7 +190,7 @@ namespace SPOrganizer.Tests
         {
             string src = Source();
             Farm.Open<ContentDatabasePage>(Layouts + "CreateContentDatabase.aspx").Create(Portal.WebApplication.Id.ToString(), "WSS_Content_Lab" + name, 10, 20);
-            FromSource(src).Tick(src + "/team", src + "/team/sub").NewSite("new" + name, "STANDIN\\alice", "WSS_Content_Lab" + name).Copy();
+            FromSource(src).Tick(src + "/team", src + "/team/sub").NewSite("new" + name, "STANDIN\\alice", "WSS_Content_Lab" + name).Options(true, 0).Copy();
             SPSite copy = Site("/sites/new" + name);
             Assert.Equal("WSS_Content_Lab" + name, copy.ContentDatabase.Name);
             Assert.Equal("i:0#.w|STANDIN\\alice", copy.Owner.LoginName);
@@ -196,6 +198,7 @@ namespace SPOrganizer.Tests
             Assert.Equal(new[] { "Collect requirements", "Plan launch", "Review budget" }, team.Lists["Tasks"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
             Assert.Contains("Links", Titles(team));
             Assert.NotNull(team.Lists["Tasks"].Views["Open"]);
+            Assert.Equal(new[] { "No", "Yes" }, team.Lists["Feedback"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
             Assert.NotNull(team.AvailableContentTypes["Project Task"].FieldLinks[team.AvailableFields.GetFieldByInternalName("Phase").Id]);
             Assert.NotNull(team.AvailableContentTypes["Project Review"].FieldLinks[team.AvailableFields.GetFieldByInternalName("Priority").Id]);
             Assert.Contains(team.RoleAssignments.Cast<SPRoleAssignment>(), r => r.Member.LoginName == "i:0#.w|STANDIN\\carol");

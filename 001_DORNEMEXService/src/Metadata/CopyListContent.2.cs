@@ -190,8 +190,12 @@ namespace DORNEMEX.Service.Metadata
                                             // The call runs the whole merge again for the target
                                             // list, with the same query, versioning and permission
                                             // options, and it overwrites the shared fields set
-                                            // earlier in this call.
-                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            // earlier in this call. A lookup that points at its own
+                                            // list is not merged again, since that merge is running.
+                                            if (targetList.ID != srcList.ID)
+                                            {
+                                                MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            }
 
                                             //Get uptodate lookup field list from destination web
                                             SPList destLookupListWithOutID = destWeb.Lists.TryGetList(targetList.Title);
@@ -283,7 +287,7 @@ namespace DORNEMEX.Service.Metadata
                                                          using (SPWeb taxWeb = taxSite.OpenWeb())
                                                          {
                                                              //Open destination list
-                                                             SPList destListTaxReference = taxWeb.Lists[srcList.Title];
+                                                             SPList destListTaxReference = taxWeb.Lists[destList.ID];
 
                                                              // The check is repeated inside the elevated context,
                                                              // against the list as it was opened there. The
@@ -444,7 +448,7 @@ namespace DORNEMEX.Service.Metadata
                                                 // The destination item is located by exact FileRef,
                                                 // which is the server-relative path. Escape keeps
                                                 // characters such as & or < from breaking the CAML.
-                                                string CAMLViewQuery = string.Format("<Where><Eq><FieldRef Name='{0}'/><Value Type='Lookup'>{1}</Value></Eq></Where>", FIELD_FILE_REF, System.Security.SecurityElement.Escape("/" + doclibfolderUrl));
+                                                string CAMLViewQuery = string.Format("<Where><Eq><FieldRef Name='{0}'/><Value Type='Lookup'>{1}</Value></Eq></Where>", FIELD_FILE_REF, System.Security.SecurityElement.Escape(destWeb.ServerRelativeUrl.TrimEnd('/') + "/" + doclibfolderUrl));
                                                 folderQuery.Query = CAMLViewQuery;
 
                                                 SPListItemCollection destListItems = destList.GetItems(folderQuery);
@@ -951,7 +955,10 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            if (targetList.ID != srcList.ID)
+                                            {
+                                                MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            }
 
                                             //Get uptodate lookup field list from destination web
                                             SPList destLookupListWithOutID = destWeb.Lists.TryGetList(targetList.Title);
@@ -1516,7 +1523,10 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            if (targetList.ID != srcList.ID)
+                                            {
+                                                MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            }
 
 
                                             //Get uptodate lookup field list from destination web
@@ -1700,10 +1710,10 @@ namespace DORNEMEX.Service.Metadata
                         }
 
                         //Source list
-                        SPList srclist = srcWeb.Lists[srcListId];
+                        SPList srclist = srcWeb.Lists[srcList.ID];
 
                         //Destination list
-                        SPList destinationList = destWeb.Lists[destlistId];
+                        SPList destinationList = destWeb.Lists[destList.ID];
 
                         //Get all items of source list
                         SPQuery query = new SPQuery();
@@ -2048,7 +2058,10 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            if (targetList.ID != srcList.ID)
+                                            {
+                                                MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                            }
 
 
                                             //Get uptodate lookup list from destination web
@@ -2553,7 +2566,10 @@ namespace DORNEMEX.Service.Metadata
                                         List<string> listNames = new List<string>();
                                         listNames.Add(targetList.Title);
 
-                                        MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                        if (targetList.ID != srcList.ID)
+                                        {
+                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                        }
 
 
                                         //Get uptodate lookup field list from destination web
@@ -2842,6 +2858,8 @@ namespace DORNEMEX.Service.Metadata
                                                 // discussion's folder, and each one is recreated
                                                 // under the new discussion.
                                                 replyquery.Folder = item.Folder;
+                                                do
+                                                {
                                                 SPListItemCollection itemreplys = srclist.GetItems(replyquery);
 
                                                 foreach (SPListItem itemreply in itemreplys)
@@ -2860,6 +2878,9 @@ namespace DORNEMEX.Service.Metadata
                                                     //Merginf of an item with same field
                                                     destItemReply.SystemUpdate(false);
                                                 }
+                                                replyquery.ListItemCollectionPosition = itemreplys.ListItemCollectionPosition;
+                                                }
+                                                while (replyquery.ListItemCollectionPosition != null);
 
                                                 // The thread's last-updated date is set after the
                                                 // replies are added, because adding a reply would
@@ -2960,7 +2981,10 @@ namespace DORNEMEX.Service.Metadata
                                         List<string> listNames = new List<string>();
                                         listNames.Add(targetList.Title);
 
-                                        MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                        if (targetList.ID != srcList.ID)
+                                        {
+                                            MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
+                                        }
 
 
                                         //Get uptodate lookup field list from destination web
@@ -3140,6 +3164,7 @@ namespace DORNEMEX.Service.Metadata
                         destList.Update();
 
                         //Get all source list items and merge into destination survey list items
+                        bool surveyTargetCleared = false;
                         SPQuery query = new SPQuery();
                         query.ViewAttributes = "Scope=\"RecursiveAll\"";
                         if (queryGen != string.Empty || queryGen != null)
@@ -3175,14 +3200,14 @@ namespace DORNEMEX.Service.Metadata
                                         targetQuery.ViewAttributes = "Scope=\"RecursiveAll\"";
                                         targetQuery.RowLimit = 100;
                                         // When versioningIndex is 0, every destination response is
-                                        // recycled before the copy. This runs for each source
-                                        // response, so each pass clears the responses the earlier
-                                        // passes added.
+                                        // recycled before the copy. This runs only before the first
+                                        // source response, so responses copied by earlier passes
+                                        // are kept.
                                         SPListItemCollection targetListItems = destList.GetItems(targetQuery);
 
                                         List<int> itemIds = new List<int>();
 
-                                        if (targetListItems.Count != 0 && versioningIndex == 0)
+                                        if (targetListItems.Count != 0 && versioningIndex == 0 && !surveyTargetCleared)
                                         {
                                             foreach (SPListItem target in targetListItems)
                                             {
@@ -3202,6 +3227,8 @@ namespace DORNEMEX.Service.Metadata
 
                                             }
                                         }
+
+                                        surveyTargetCleared = true;
 
                                         // A survey response is always added as a new item. No
                                         // Title match is used.
