@@ -187,7 +187,7 @@ namespace DORNEMEX.Service.Metadata
 
         /// <summary>
         /// Makes sure the content type named in FieldValue exists on the destination web and on the
-        /// destination list. It returns the source content type's ID as text, or an empty string if
+        /// destination list. It returns the destination list content type's ID as text, or an empty string if
         /// any step throws.
         /// </summary>
         private string GetContentTypeObject()
@@ -278,7 +278,7 @@ namespace DORNEMEX.Service.Metadata
                         }
 
                         SPContentType c = destlist.ContentTypes[destcntype.Name];
-                        destcntypeid = srccntype.Id.ToString();
+                        destcntypeid = c.Id.ToString();
                     }
                 }
             }
@@ -431,7 +431,7 @@ namespace DORNEMEX.Service.Metadata
                             {
                                 if (cnoices.Contains(item.Trim()))
                                 {
-                                    multiChoice.Add(item);
+                                    multiChoice.Add(item.Trim());
                                 }
                             }
 
