@@ -165,6 +165,10 @@ namespace DORNEMEX.Service.Metadata
                                                         }
                                                     }
                                                 }
+                                                if ((field.Type == SPFieldType.Boolean) || (field.Type == SPFieldType.Note))
+                                                {
+                                                    item[field.InternalName] = historyItem[field.InternalName];
+                                                }
                                                 if ((field.Type == SPFieldType.User))
                                                 {
                                                     // User values are converted against the version's
@@ -375,6 +379,10 @@ namespace DORNEMEX.Service.Metadata
                                                         }
                                                     }
                                                 }
+                                                if ((field.Type == SPFieldType.Boolean) || (field.Type == SPFieldType.Note))
+                                                {
+                                                    item[field.InternalName] = srcitem[field.InternalName];
+                                                }
                                                 if ((field.Type == SPFieldType.User))
                                                 {
                                                     // User values are resolved against the source item.
@@ -433,13 +441,17 @@ namespace DORNEMEX.Service.Metadata
                             SPListItemCollection newitems = destList.GetItems(q1);
                             foreach (SPListItem newItem in newitems)
                             {
+                                if (newItem.ID != item.ID)
+                                {
+                                    continue;
+                                }
                                 
                                 
                                 try
                                 {
-                                    // Attachments are added to the outer item, once for each
-                                    // matching row returned by this query. With two same-titled
-                                    // items, each source attachment is added twice to every item.
+                                    // Attachments are added to the outer item only from the row
+                                    // that matches it, so each source attachment is added once to
+                                    // every same-titled item.
                                     if (srcitem.Attachments.Count > 0)
                                     {
                                         foreach (string attchmentName in srcitem.Attachments)
@@ -576,6 +588,10 @@ namespace DORNEMEX.Service.Metadata
                                                             updateItem[field.Title + ": " + secName] = ConvertValueToFieldType(field, vaule, updateItem);
                                                         }
                                                     }
+                                                }
+                                                if ((field.Type == SPFieldType.Boolean) || (field.Type == SPFieldType.Note))
+                                                {
+                                                    updateItem[field.InternalName] = srcItem[field.InternalName];
                                                 }
                                                 if ((field.Type == SPFieldType.User))
                                                 {
