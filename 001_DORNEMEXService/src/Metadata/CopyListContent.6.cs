@@ -32,9 +32,9 @@ namespace DORNEMEX.Service.Metadata
             SPContentType ct4 = destweb.AvailableContentTypes[srcCtype.Parent.Name];
             if (ct4 == null)
             {
-                // Only the parent's name is added at this point; srcCtype itself is added by the
-                // deepest call, whose parent already exists on destweb.
-                parentCtypes.Add(srcCtype.Parent.Name);
+                // srcCtype's own name is added at this point; its parent's name is added by the
+                // recursive call, down to the one whose parent already exists on destweb.
+                parentCtypes.Add(srcCtype.Name);
                 ContentTypeCreate(srcweb, destweb, srcCtype.Parent, destctype, srcCtype.Parent.Fields);
             }
             else
@@ -172,7 +172,7 @@ namespace DORNEMEX.Service.Metadata
                             sprole.Description = role.Description;
                             sprole.BasePermissions = role.BasePermissions;
                             sprole.Order = role.Order;
-                            destweb.RoleDefinitions.Add(role);
+                            destweb.RoleDefinitions.Add(sprole);
                             destweb.Update();
                         }
 
