@@ -23,12 +23,17 @@ namespace DORNEMEX.Service.Metadata
         /// </summary>
         public void copysiteContent(Guid createdsiteId, Guid destwebId, Guid srcsiteid, List<Guid> srcwebids, string currentUser, SPUserToken userToken, int versioningIndex, bool permissionsMigrate, bool viewsMigrate, string queryValues, ListFilterQueryDetails listfilterQueries, WebFilterQueryDetails webfilterQueries, bool siteHierarchy)
         {
-            SPSite srcsite = new SPSite(srcsiteid);
+            SPSite srcsite = null;
+            SPSite srcsiteclone = null;
+            SPSite destsite = null;
+            try
+            {
+            srcsite = new SPSite(srcsiteid);
             string srcsiteUsername = srcsite.RootWeb.CurrentUser.LoginName;
             // A second SPSite on the same source is used to open the webs, while srcsite serves
             // only to read the current user.
-            SPSite srcsiteclone = new SPSite(srcsiteid);
-            SPSite destsite = new SPSite(createdsiteId);
+            srcsiteclone = new SPSite(srcsiteid);
+            destsite = new SPSite(createdsiteId);
             // Throws when the request's form digest is invalid, before any destination change is
             // made.
             SPUtility.ValidateFormDigest();
@@ -71,7 +76,7 @@ namespace DORNEMEX.Service.Metadata
                                 foreach (SPFieldLink fieldLink in srctype.FieldLinks)
                                 {
                                     Guid fieldid = fieldLink.Id;
-                                    string fieldXml = fieldLink.SchemaXml;
+                                    string fieldXml = srctype.Fields[fieldid].SchemaXml;
                                     // Site columns must exist at the destination before field
                                     // links can point to them. Fields already available, including
                                     // inherited ones, are not added again.
@@ -130,13 +135,17 @@ namespace DORNEMEX.Service.Metadata
                             // An existing child is matched by Name, or by Title when the source
                             // Name is empty. This makes re-runs reuse earlier copies instead of
                             // failing on a URL already in use.
-                            IEnumerable<SPWeb> existsWeb = destweb.Webs.Cast<SPWeb>().Where(destsiteWeb => destsiteWeb.Name == srcweb.Name);
+                            List<SPWeb> childWebs = destweb.Webs.Cast<SPWeb>().ToList();
+                            IEnumerable<SPWeb> existsWeb = childWebs.Where(destsiteWeb => destsiteWeb.Name == srcweb.Name);
                             webexistscount = existsWeb.ToList().Count;
+                            childWebs.ForEach(childWeb => childWeb.Dispose());
                         }
                         else
                         {
-                            IEnumerable<SPWeb> existsWeb = destweb.Webs.Cast<SPWeb>().Where(destsiteWeb => destsiteWeb.Name == srcweb.Title);
+                            List<SPWeb> childWebs = destweb.Webs.Cast<SPWeb>().ToList();
+                            IEnumerable<SPWeb> existsWeb = childWebs.Where(destsiteWeb => destsiteWeb.Name == srcweb.Title);
                             webexistscount = existsWeb.ToList().Count;
+                            childWebs.ForEach(childWeb => childWeb.Dispose());
                         }
                         // webexistscount is set on every path above, so the value from an earlier
                         // iteration is never read here.
@@ -190,6 +199,7 @@ namespace DORNEMEX.Service.Metadata
                                     // argument of Webs.Add is false, so the default
                                     // language-neutral settings are not forced. Unique permissions
                                     // follow srcweb.HasUniqueRoleAssignments.
+                                    newWe.Dispose();
                                     webclone = destweb.Webs.Add(siteUrl.Substring(1), srcweb.Title, srcweb.Description, srcweb.Language, srcweb.WebTemplate, srcweb.HasUniqueRoleAssignments, false);
                                 }
                             }
@@ -296,7 +306,7 @@ namespace DORNEMEX.Service.Metadata
                                         sNewRoleDefinition.Description = sRoleDefinition.Description;
                                         sNewRoleDefinition.BasePermissions = sRoleDefinition.BasePermissions;
                                         sNewRoleDefinition.Order = sRoleDefinition.Order;
-                                        webclone.RoleDefinitions.Add(sRoleDefinition);
+                                        webclone.RoleDefinitions.Add(sNewRoleDefinition);
                                         webclone.Update();
                                     }
                                 }
@@ -322,7 +332,7 @@ namespace DORNEMEX.Service.Metadata
                                         {
                                             try
                                             {
-                                                dRoleAssignment.RoleDefinitionBindings.Add(sRoleDefinition);
+                                                dRoleAssignment.RoleDefinitionBindings.Add(webclone.RoleDefinitions[sRoleDefinition.Name]);
                                             }
                                             catch (Exception ex)
                                             {
@@ -372,7 +382,7 @@ namespace DORNEMEX.Service.Metadata
                                         {
                                             try
                                             {
-                                                dRoleAssignment.RoleDefinitionBindings.Add(srcType);
+                                                dRoleAssignment.RoleDefinitionBindings.Add(webclone.RoleDefinitions[srcType.Name]);
                                             }
                                             catch (Exception ex)
                                             {
@@ -488,7 +498,7 @@ namespace DORNEMEX.Service.Metadata
                                                         sNewRoleDefinition.Description = sRoleDefinition.Description;
                                                         sNewRoleDefinition.BasePermissions = sRoleDefinition.BasePermissions;
                                                         sNewRoleDefinition.Order = sRoleDefinition.Order;
-                                                        webclone.RoleDefinitions.Add(sRoleDefinition);
+                                                        webclone.RoleDefinitions.Add(sNewRoleDefinition);
                                                         webclone.Update();
                                                     }
                                                 }
@@ -518,7 +528,7 @@ namespace DORNEMEX.Service.Metadata
                                                             try
                                                             {
                                                                 dRoleAssignment.RoleDefinitionBindings.Add(
-                                                                    sRoleDefinition);
+                                                                    webclone.RoleDefinitions[sRoleDefinition.Name]);
                                                             }
                                                             catch (Exception ex)
                                                             {
@@ -563,7 +573,7 @@ namespace DORNEMEX.Service.Metadata
                                                         {
                                                             try
                                                             {
-                                                                dRoleAssignment.RoleDefinitionBindings.Add(srcType);
+                                                                dRoleAssignment.RoleDefinitionBindings.Add(webclone.RoleDefinitions[srcType.Name]);
                                                             }
                                                             catch (Exception ex)
                                                             {
@@ -605,6 +615,8 @@ namespace DORNEMEX.Service.Metadata
                     proxySite.AddActionEntry("CopySites", "", currentUser, DateTime.UtcNow, ("Done"), "Web created at " + webclone.Url);
                     proxySite.AddAuditObjectEntry(webclone.Title, webclone.Site.Url, "Web", destsite.RootWeb.Url);
                     proxySite.AddAuditDetailsEntry("CopySites", "", "", DateTime.UtcNow, ("Done"), "Web created at " + webclone.Url);
+                    destweb.Dispose();
+                    srcweb.Dispose();
                 }
             }
             // Summary entries are written once after all webs, even when the filters selected
@@ -614,6 +626,22 @@ namespace DORNEMEX.Service.Metadata
             proxySite.AddActionEntry("CopySites", "", currentUser, DateTime.UtcNow, ("Done"), "Sites created at " + destsite.Url);
             proxySite.AddAuditObjectEntry(destsite.RootWeb.Title, destsite.WebApplication.Name, "SiteCollection", destsite.RootWeb.Url);
             proxySite.AddAuditDetailsEntry("CopySites", "", "", DateTime.UtcNow, ("Done"), "Sites created at " + destsite.Url);
+            }
+            finally
+            {
+                if (destsite != null)
+                {
+                    destsite.Dispose();
+                }
+                if (srcsiteclone != null)
+                {
+                    srcsiteclone.Dispose();
+                }
+                if (srcsite != null)
+                {
+                    srcsite.Dispose();
+                }
+            }
         }
 
         /// <summary>
