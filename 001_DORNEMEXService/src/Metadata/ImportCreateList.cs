@@ -38,8 +38,9 @@ namespace DORNEMEX.Service.Metadata
                     {
                         siteUrl = (string)excelTable.Rows[row + 1][0];
 
-                        var site = new SPSite(siteUrl);
-                        SPWeb web = site.OpenWeb();
+                        using (var site = new SPSite(siteUrl))
+                        using (SPWeb web = site.OpenWeb())
+                        {
 
                         column = 1;
                         listName = (string)excelTable.Rows[row + 1][column];
@@ -83,20 +84,30 @@ namespace DORNEMEX.Service.Metadata
                             proxy.AddAuditDetailsEntry("List Creation", "", "", System.DateTime.UtcNow, "Done", "Success");
 
                         }
+                        }
 
                     }
                     catch (Exception exc)
                     {
 
-                        // The site is reopened here only to record its title and URL in the
-                        // failure audit entry.
-                        siteUrl = (string)excelTable.Rows[row + 1][0];
-                        var site = new SPSite(siteUrl);
-                        SPWeb web = site.OpenWeb();
                         LoggingService.LogError("SPIOServiceError", exc.Message);
                         proxy.AddActionEntry("List Creation", "", currentUser, System.DateTime.UtcNow, exc.Message, "Error");
 
-                        proxy.AddAuditObjectEntry(listName, web.Title, "SharePoint List", web.Url);
+                        // The site is reopened here only to record its title and URL in the
+                        // failure audit entry.
+                        try
+                        {
+                            siteUrl = (string)excelTable.Rows[row + 1][0];
+                            using (var site = new SPSite(siteUrl))
+                            using (SPWeb web = site.OpenWeb())
+                            {
+                                proxy.AddAuditObjectEntry(listName, web.Title, "SharePoint List", web.Url);
+                            }
+                        }
+                        catch (Exception innerExc)
+                        {
+                            LoggingService.LogError("SPIOServiceError", innerExc.Message);
+                        }
                         proxy.AddAuditDetailsEntry("List Creation", "", "", System.DateTime.UtcNow, exc.Message, "Error");                    
                     }
                     row++;
