@@ -33,10 +33,12 @@ namespace DORNEMEX.Service.Metadata
         public DataTable ReadExcelfile(Guid webid, Guid siteId)
         {
             DataTable excelTable = new DataTable();
+            SPSite site = null;
+            SPWeb web = null;
             try
             {
-                var site = new SPSite(siteId);
-                SPWeb web = site.OpenWeb(webid);
+                site = new SPSite(siteId);
+                web = site.OpenWeb(webid);
 
 
                 // Expects a library named DORNEMEXLibrary holding exactly this file name; any failure
@@ -140,9 +142,9 @@ namespace DORNEMEX.Service.Metadata
                             }
                         }
 
-                        // The column comes from the first letter of the cell reference only, so A
-                        // maps to 0; columns beyond Z are not distinguished.
-                        int cellIndex = Convert.ToInt32(c.CellReference.ToString().ToCharArray().First() - 65);
+                        // The letters of the cell reference give the column, so A maps to 0 and
+                        // AA to 26.
+                        int cellIndex = c.CellReference.ToString().TakeWhile(char.IsLetter).Aggregate(0, (acc, ch) => acc * 26 + (char.ToUpperInvariant(ch) - 'A' + 1)) - 1;
 
                         // Omitted cells are padded so that each value lands at its column
                         // position.
@@ -163,6 +165,17 @@ namespace DORNEMEX.Service.Metadata
             catch (Exception ex)
             {
                 LoggingService.LogError("SPIOServiceError", ex.Message);
+            }
+            finally
+            {
+                if (web != null)
+                {
+                    web.Dispose();
+                }
+                if (site != null)
+                {
+                    site.Dispose();
+                }
             }
             return excelTable;
         }
