@@ -30,8 +30,9 @@ namespace DORNEMEX.Service.Metadata
             Guid anciliaryID = Guid.Empty;
             // Only one list is ever examined, so any non-empty result is always srcList.ID. The
             // combining below only has to tell "matched" from "not matched".
-            SPSite srcSite = new SPSite(srcsiteid);
-            SPWeb srcWeb = srcSite.OpenWeb(srcwebid);
+            using (SPSite srcSite = new SPSite(srcsiteid))
+            using (SPWeb srcWeb = srcSite.OpenWeb(srcwebid))
+            {
             SPList srcList = srcWeb.Lists[srclistid];
             // An exception in one query is logged and skipped. onGoingID then keeps the value from
             // the previous query.
@@ -132,6 +133,7 @@ namespace DORNEMEX.Service.Metadata
             // anciliaryID, not onGoingID, is returned. The two only differ when the last query
             // threw after its filter ran.
             return anciliaryID;
+            }
         }
         
         /// <summary>
