@@ -119,6 +119,18 @@ namespace DORNEMEX.Service.Metadata
                         {
                             filterQuery = "";
                         }
+                        // The recursive lookup merges below replace these fields, so each branch
+                        // puts them back before its items are copied.
+                        Action restoreListFields = () =>
+                        {
+                            srcListId = srcList.ID;
+                            destlistId = destList.ID;
+                            srcmappedColumns = srcWeblstArr;
+                            destmappedColumns = destWeblstArr;
+                            srcWebId = srcWebids[srccounter];
+                            srcsiteId = srcsiteids[srccounter];
+                            filterQuery = queryGen.Count > 0 ? queryGen[srccounter] : "";
+                        };
 
                         // This is the document library branch. Files, folders and their metadata
                         // are copied.
@@ -165,10 +177,9 @@ namespace DORNEMEX.Service.Metadata
                                             {
                                                 SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                                 SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                                // This only tests whether any destination list
-                                                // shares the target's base type. It does not test
-                                                // the title.
-                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                                // This tests whether a destination list shares the
+                                                // target's base type and title.
+                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                    select new { lookuptitle = lukupList.Title };
                                                 // If no such list exists, the lookup column is only
                                                 // created when lookupYes allows creating the list.
@@ -189,8 +200,13 @@ namespace DORNEMEX.Service.Metadata
                                                     // has rows to point at. The call overwrites the
                                                     // instance fields set above, such as srcListId,
                                                     // filterQuery and the mapping lists.
-                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                        mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    // A lookup that points at its own list is not merged again, since
+                                                    // that merge is running.
+                                                    if (targetList.ID != srcList.ID)
+                                                    {
+                                                        MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                            mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    }
                                                     // The name srcLookupList is reused here for the
                                                     // destination copy of the target list.
                                                     srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
@@ -382,6 +398,7 @@ namespace DORNEMEX.Service.Metadata
                             // can write to the new columns.
                             destList.Update();
                             url = destList.Title;
+                            restoreListFields();
                             SPQuery query = new SPQuery();
                             // RecursiveAll returns files and folders at every depth. RowLimit 1000
                             // pages the source, and ListItemCollectionPosition carries the page
@@ -436,10 +453,10 @@ namespace DORNEMEX.Service.Metadata
                                                     kQuery.ViewAttributes = "Scope=\"RecursiveAll\"";
                                                     kQuery.RowLimit = 100;
                                                     // The match is on FileRef, the server-relative path,
-                                                    // so the leading "/" is added.
+                                                    // so the web's server-relative URL is put in front.
                                                     // SecurityElement.Escape keeps characters such as &
                                                     // valid inside the CAML.
-                                                    string kQuer = string.Format("<Where><Eq><FieldRef Name='{0}'/><Value Type='Lookup'>{1}</Value></Eq></Where>", "FileRef", SecurityElement.Escape("/" + destStrpath));
+                                                    string kQuer = string.Format("<Where><Eq><FieldRef Name='{0}'/><Value Type='Lookup'>{1}</Value></Eq></Where>", "FileRef", SecurityElement.Escape(destWeb.ServerRelativeUrl.TrimEnd('/') + "/" + destStrpath));
                                                     kQuery.Query = kQuer;
                                                     SPListItemCollection kListItemCollection = destList.GetItems(kQuery);
                                                     if (kListItemCollection.Count > 0)
@@ -1011,7 +1028,7 @@ namespace DORNEMEX.Service.Metadata
                                             {
                                                 SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                                 SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                    select new { lookuptitle = lukupList.Title };
                                                 if (existLukList.ToList().Count != 0 || lookuplistCreation)
                                                 {
@@ -1024,8 +1041,11 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                        mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    if (targetList.ID != srcList.ID)
+                                                    {
+                                                        MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                            mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    }
                                                     srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
                                                     SPFieldLookup fldLook = (SPFieldLookup)srcList.Fields[fld.Title];
                                                     string fldnewname = destList.Fields.AddLookup(fld.Title, srcLookupList.ID, fld.Required);
@@ -1171,6 +1191,7 @@ namespace DORNEMEX.Service.Metadata
                                     LoggingService.LogError("SPIOServiceError", ex.Message + "+++++++12");
                                 }
                             }
+                            restoreListFields();
                             // The paging rules match the library branch: recursive, 1000 rows per
                             // page.
                             SPQuery query = new SPQuery();
@@ -1538,7 +1559,7 @@ namespace DORNEMEX.Service.Metadata
                                             {
                                                 SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                                 SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                    select new { lookuptitle = lukupList.Title };
                                                 if (existLukList.ToList().Count != 0 || lookuplistCreation)
                                                 {
@@ -1551,8 +1572,11 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                        mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    if (targetList.ID != srcList.ID)
+                                                    {
+                                                        MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                            mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    }
                                                     srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
                                                     SPFieldLookup fldLook = (SPFieldLookup)srcList.Fields[fld.Title];
                                                     string fldnewname = destList.Fields.AddLookup(fld.Title, srcLookupList.ID, fld.Required);
@@ -1698,6 +1722,7 @@ namespace DORNEMEX.Service.Metadata
                                     LoggingService.LogError("SPIOServiceError", ex.Message + "+++++++19");
                                 }
                             }
+                            restoreListFields();
                             SPQuery query = new SPQuery();
                             query.ViewAttributes = "Scope=\"RecursiveAll\"";
                             if (filterQuery != "")
@@ -2045,7 +2070,7 @@ namespace DORNEMEX.Service.Metadata
                                         {
                                             SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                             SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                            var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                            var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                select new { lookuptitle = lukupList.Title };
                                             if (existLukList.ToList().Count != 0 || lookuplistCreation)
                                             {
@@ -2058,8 +2083,11 @@ namespace DORNEMEX.Service.Metadata
                                                 SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                 List<string> srclistnames = new List<string>();
                                                 srclistnames.Add(targetList.Title);
-                                                MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                    mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                if (targetList.ID != srcList.ID)
+                                                {
+                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                        mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                }
                                                 srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
                                                 SPFieldLookup fldLook = (SPFieldLookup)srcList.Fields[fld.Title];
                                                 string fldnewname = destList.Fields.AddLookup(fld.Title, srcLookupList.ID, fld.Required);
@@ -2197,6 +2225,7 @@ namespace DORNEMEX.Service.Metadata
                                     }
                                 }
                             }
+                            restoreListFields();
                             SPQuery query = new SPQuery();
                             query.ViewAttributes = "Scope=\"RecursiveAll\"";
                             query.RowLimit = 1000;
@@ -2283,9 +2312,12 @@ namespace DORNEMEX.Service.Metadata
                                                     replyQuery.ViewAttributes = "Scope=\"RecursiveAll\"";
                                                     replyQuery.RowLimit = 100;
                                                     // Scoping the query to the topic folder returns only
-                                                    // that topic's replies, with at most 100 rows read.
+                                                    // that topic's replies, read in pages of 100 rows.
                                                     replyQuery.Folder = item.Folder;
-                                                    SPListItemCollection replies = srcSPlist.GetItems(replyQuery);
+                                                    SPListItemCollection replies;
+                                                    do
+                                                    {
+                                                    replies = srcSPlist.GetItems(replyQuery);
                                                     foreach (SPListItem reply in replies)
                                                     {
                                                         // Each reply keeps its body, authorship and dates.
@@ -2300,6 +2332,8 @@ namespace DORNEMEX.Service.Metadata
                                                         newReply[SPBuiltInFieldId.Modified] = reply[SPBuiltInFieldId.Modified];
                                                         newReply.SystemUpdate(false);
                                                     }
+                                                    replyQuery.ListItemCollectionPosition = replies.ListItemCollectionPosition;
+                                                    } while (replyQuery.ListItemCollectionPosition != null);
                                                     // The topic's last-updated time is set after the
                                                     // replies, because adding the replies can change it.
                                                     currentitem[SPBuiltInFieldId.DiscussionLastUpdated] = item[SPBuiltInFieldId.DiscussionLastUpdated];
@@ -2362,7 +2396,7 @@ namespace DORNEMEX.Service.Metadata
                                         {
                                             SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                             SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                            var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                            var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                select new { lookuptitle = lukupList.Title };
                                             if (existLukList.ToList().Count != 0 || lookuplistCreation)
                                             {
@@ -2375,8 +2409,11 @@ namespace DORNEMEX.Service.Metadata
                                                 SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                 List<string> srclistnames = new List<string>();
                                                 srclistnames.Add(targetList.Title);
-                                                MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                    mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                if (targetList.ID != srcList.ID)
+                                                {
+                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                        mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                }
                                                 srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
                                                 SPFieldLookup fldLook = (SPFieldLookup)srcList.Fields[fld.Title];
                                                 string fldnewname = destList.Fields.AddLookup(fld.Title, srcLookupList.ID, fld.Required);
@@ -2518,6 +2555,7 @@ namespace DORNEMEX.Service.Metadata
                             // already answered would be rejected.
                             destList.AllowMultiResponses = true;
                             destList.Update();
+                            restoreListFields();
                             SPQuery query = new SPQuery();
                             query.ViewAttributes = "Scope=\"RecursiveAll\"";
                             query.RowLimit = 1000;
@@ -2721,7 +2759,7 @@ namespace DORNEMEX.Service.Metadata
                                             {
                                                 SPFieldLookup spFieldLkp = fld as SPFieldLookup;
                                                 SPList targetList = srcWeb.Lists[new Guid(spFieldLkp.LookupList)];
-                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType)
+                                                var existLukList = from lukupList in destWeb.Lists.Cast<SPList>().Where(list => list.BaseType == targetList.BaseType && list.Title == targetList.Title)
                                                                    select new { lookuptitle = lukupList.Title };
                                                 if (existLukList.ToList().Count != 0 || lookuplistCreation)
                                                 {
@@ -2734,8 +2772,11 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
-                                                        mappingEnable, srcmappingColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    if (targetList.ID != srcList.ID)
+                                                    {
+                                                        MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
+                                                            mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
+                                                    }
                                                     srcLookupList = destWeb.Lists.TryGetList(targetList.Title);
                                                     SPFieldLookup fldLook = (SPFieldLookup)srcList.Fields[fld.Title];
                                                     string fldnewname = destList.Fields.AddLookup(fld.Title, srcLookupList.ID, fld.Required);
@@ -2883,6 +2924,7 @@ namespace DORNEMEX.Service.Metadata
                             }
                             // The lists are fetched again by stored ID, which the recursive lookup
                             // calls above can change.
+                            restoreListFields();
                             SPList srcSPlist = srcWeb.Lists[srcListId];
                             SPList destSPlist = destWeb.Lists[destlistId];
                             SPQuery query = new SPQuery();
@@ -3102,6 +3144,9 @@ namespace DORNEMEX.Service.Metadata
                                 }
                             } while (query.ListItemCollectionPosition != null);
                         }
+                        srcWeb.Dispose();
+                        destWeb.Dispose();
+                        srcsite.Dispose();
                     }
                 }
             }
