@@ -49,13 +49,10 @@ namespace DORNEMEX.Service.Metadata
                             dateTime = DateTime.Now;
                             if (DateTime.TryParse(fieldValue, out dateTime))
                             {
-                                // DateTime.Now minus DateTime.UtcNow is this server's current
-                                // offset from UTC, so subtracting it turns the parsed local time
-                                // into UTC. For example, on a server at UTC+2 the text "14:00" is
-                                // stored as 12:00. The offset is taken at the moment of the copy,
-                                // not at the parsed date.
+                                // The parsed local time is written as it is, since the list item
+                                // converts local time to UTC itself.
                                 ts = DateTime.Now - DateTime.UtcNow;
-                                obj = dateTime.Subtract(ts);
+                                obj = dateTime;
                             }
                             break;
                         case SPFieldType.Calculated:
@@ -72,17 +69,23 @@ namespace DORNEMEX.Service.Metadata
                             numvalue = GetNumberValue(field);
                             numbervalue = 0.00;
                             // GetNumberValue returns null when the text is out of the column's
-                            // range or cannot be parsed. In that case the column's MaximumValue is
-                            // written instead. For example, with a range of 0 to 100, both "150"
-                            // and "abc" become 100.
+                            // range or cannot be parsed. When it is out of range the column's
+                            // MaximumValue is written instead, and when it cannot be parsed the
+                            // column is left empty. For example, with a range of 0 to 100, "150"
+                            // becomes 100.
                             if (numvalue != null)
                             {
                                 numbervalue = double.Parse(numvalue);
                             }
-                            else
+                            else if (double.TryParse(FieldValue, out numbervalue))
                             {
                                 numfld = field as SPFieldNumber;
                                 numbervalue = numfld.MaximumValue;
+                            }
+                            else
+                            {
+                                obj = null;
+                                break;
                             }
                             obj = numbervalue;
                             break;
@@ -94,8 +97,16 @@ namespace DORNEMEX.Service.Metadata
                             login = new List<string>();
                             // A multi-user column is recognised by its value type's name. Its
                             // value is read from the item passed in, by column Title, and not from
-                            // fieldValue. Each user's login is collected.
-                            if (userfld.FieldValueType.FullName == "Microsoft.SharePoint.SPFieldUserValueCollection")
+                            // fieldValue. Each user's login is collected. A mapped column takes
+                            // its ';'-separated users from fieldValue instead.
+                            if (destmappedColumns != null && mappingFieldEnable && destmappedColumns.Contains(userfld.Title))
+                            {
+                                foreach (string mappedUser in fieldValue.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
+                                {
+                                    login.Add(mappedUser.Trim());
+                                }
+                            }
+                            else if (userfld.FieldValueType.FullName == "Microsoft.SharePoint.SPFieldUserValueCollection")
                             {
                                 userValueCollection = (SPFieldUserValueCollection)userfld.GetFieldValue(item[userfld.Title].ToString());
                                 foreach (SPFieldUserValue usr in userValueCollection)
@@ -109,7 +120,7 @@ namespace DORNEMEX.Service.Metadata
                             // A single-user column takes this branch instead. Only one of the two
                             // type checks can match, so login holds either every user of a
                             // multi-value column or the one user.
-                            if (userfld.FieldValueType.ToString() == "Microsoft.SharePoint.SPFieldUserValue")
+                            else if (userfld.FieldValueType.ToString() == "Microsoft.SharePoint.SPFieldUserValue")
                             {
                                 userResult = (SPFieldUserValue)userfld.GetFieldValue(item[userfld.Title].ToString());
 
@@ -195,12 +206,11 @@ namespace DORNEMEX.Service.Metadata
                 double min = spFldNumber.MinimumValue;
                 double max = spFldNumber.MaximumValue;
                 // A percentage is turned into a fraction, so "45%" becomes 0.45. Only the part
-                // before '%' is read, and it must be a whole number. "12.5%" throws, the catch
-                // logs it, and the method returns null.
+                // before '%' is read, so "12.5%" becomes 0.125.
                 if (FieldValue.Contains('%'))
                 {
                     string[] percentageVal = FieldValue.Split('%');
-                    int val = int.Parse(percentageVal[0].Trim());
+                    double val = double.Parse(percentageVal[0].Trim());
 
                     FieldValue = (val * 0.01).ToString();
                 }
@@ -330,9 +340,9 @@ namespace DORNEMEX.Service.Metadata
                         }
                         SPContentType contentTypeUpd = destList.ContentTypes[contentTypeDest.Name];
 
-                        // The source ID is returned. If any step throws, an empty string is
-                        // returned instead.
-                        contentTypeId = contentTypeSource.Id.ToString();
+                        // The ID of the content type on the destination list is returned. If any
+                        // step throws, an empty string is returned instead.
+                        contentTypeId = contentTypeUpd.Id.ToString();
                     }
                 }
             }
@@ -356,7 +366,7 @@ namespace DORNEMEX.Service.Metadata
 
                 // Status text maps to the numbers the moderation column stores. For example,
                 // "Denied" and "Rejected" both give 1. Unknown text, or a null FieldValue (whose
-                // exception is caught), gives 0, the same as "approved".
+                // exception is caught), gives 2, the same as "pending".
                 switch (FieldValue.ToLower())
                 {
 
@@ -384,7 +394,7 @@ namespace DORNEMEX.Service.Metadata
             {
                 LoggingService.LogError("SPIOServiceError", ex.Message + "+++++++40");
             }
-            return 0;
+            return 2;
 
         }
         #endregion
