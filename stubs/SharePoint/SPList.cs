@@ -468,7 +468,7 @@ namespace Microsoft.SharePoint
         public int VersionId { get; private set; }
         public DateTime Created { get; private set; }
         public string CheckInComment { get; private set; }
-        public SPUser CreatedBy { get { return item.list.web.site.FindPrincipal(editor) as SPUser; } }
+        public SPFieldUserValue CreatedBy { get { var u = item.list.web.site.FindPrincipal(editor); return new SPFieldUserValue(item.list.web, editor, u == null ? "" : u.Name); } }
         public bool IsCurrentVersion { get { return item.history.Count > 0 && item.history[item.history.Count - 1] == this; } }
         public SPListItem ListItem { get { return item; } }
         public object this[string fieldName]
@@ -724,7 +724,7 @@ namespace Microsoft.SharePoint
         public string VersionLabel { get { return v.VersionLabel; } }
         public int ID { get { return v.VersionId; } }
         public DateTime Created { get { return v.Created; } }
-        public SPUser CreatedBy { get { return v.CreatedBy; } }
+        public SPUser CreatedBy { get { return v.CreatedBy.User; } }
         public string CheckInComment { get { return v.CheckInComment; } }
         public bool IsCurrentVersion { get { return v.IsCurrentVersion; } }
         public long Size { get { return v.content == null ? 0 : v.content.Length; } }

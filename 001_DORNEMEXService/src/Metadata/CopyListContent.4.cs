@@ -423,8 +423,8 @@ namespace DORNEMEX.Service.Metadata
                                     // converted from UTC with the source web's time zone.
                                     destItemCopy["Created"] = v.ListItem.Web.RegionalSettings.TimeZone.UTCToLocalTime(v.Created);
                                     destItemCopy["Modified"] = v.ListItem.Web.RegionalSettings.TimeZone.UTCToLocalTime(v.Created);
-                                    destItemCopy["Author"] = v.CreatedBy;
-                                    destItemCopy["Editor"] = v.CreatedBy;
+                                    destItemCopy["Author"] = destsubWeb.EnsureUser(v.CreatedBy.User.LoginName);
+                                    destItemCopy["Editor"] = destsubWeb.EnsureUser(v.CreatedBy.User.LoginName);
 
                                     //If the list/library is event type then take these columns of data
                                     if (srclist.BaseTemplate == SPListTemplateType.Events)

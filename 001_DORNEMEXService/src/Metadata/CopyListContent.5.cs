@@ -61,8 +61,8 @@ namespace DORNEMEX.Service.Metadata
                             // Author and Editor both become the user who created this version, so
                             // the copy shows who made each historical change rather than the
                             // account running the copy.
-                            item["Author"] = historyItem.CreatedBy;
-                            item["Editor"] = historyItem.CreatedBy;
+                            item["Author"] = currentweb.EnsureUser(historyItem.CreatedBy.User.LoginName);
+                            item["Editor"] = currentweb.EnsureUser(historyItem.CreatedBy.User.LoginName);
                             // Calendar lists carry their event fields explicitly before the
                             // general field loop, because the loop below skips End Time and
                             // fAllDayEvent.

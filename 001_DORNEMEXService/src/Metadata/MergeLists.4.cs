@@ -144,7 +144,7 @@ namespace DORNEMEX.Service.Metadata
                                                     // Lookups go through the plain conversion. User and
                                                     // Invalid types need the special handling below.
                                                     if (fld.Type != SPFieldType.Invalid && fld.Type != SPFieldType.Computed && fld.Type != SPFieldType.User)
-                                                        newitem.Item[fld.InternalName] = ConvertValueToFieldType(fld, temp, newitem.Item);
+                                                        newitem.Item[newitem.Item.ParentList.Fields[fld.Title].InternalName] = ConvertValueToFieldType(fld, temp, newitem.Item);
                                                     else
                                                     {
                                                         if (fld.TypeAsString == "BusinessData")
@@ -444,8 +444,8 @@ namespace DORNEMEX.Service.Metadata
                                         // Created and Modified values.
                                         currentitem["Created"] = version.ListItem.Web.RegionalSettings.TimeZone.UTCToLocalTime(version.Created);
                                         currentitem["Modified"] = version.ListItem.Web.RegionalSettings.TimeZone.UTCToLocalTime(version.Created);
-                                        currentitem["Author"] = version.CreatedBy;
-                                        currentitem["Editor"] = version.CreatedBy;
+                                        currentitem["Author"] = Web.EnsureUser(version.CreatedBy.User.LoginName);
+                                        currentitem["Editor"] = Web.EnsureUser(version.CreatedBy.User.LoginName);
 
 
                                         // Event lists get their schedule columns copied directly,

@@ -43,8 +43,8 @@ namespace DORNEMEX.Service.Metadata
                         // Author and Editor both get the version's creator, so each replayed
                         // version is credited to whoever made that source version rather than to
                         // the account running the merge.
-                        newItem["Author"] = SourceWebVersiion.CreatedBy;
-                        newItem["Editor"] = SourceWebVersiion.CreatedBy;
+                        newItem["Author"] = CurrentWeb.EnsureUser(SourceWebVersiion.CreatedBy.User.LoginName);
+                        newItem["Editor"] = CurrentWeb.EnsureUser(SourceWebVersiion.CreatedBy.User.LoginName);
                         if (SourceList.BaseTemplate == SPListTemplateType.Events)
                         {
                             newItem["Location"] = SourceWebVersiion["Location"];
