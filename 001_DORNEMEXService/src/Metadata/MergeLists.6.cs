@@ -34,9 +34,9 @@ namespace DORNEMEX.Service.Metadata
                     foreach (SPField fld in srclist.Fields)
                     {
                         // Only visible, writable, non-unique columns that also exist by title in
-                        // the target list are copied; ID and Attachments are skipped because the
-                        // target item owns them.
-                        if (!fld.Hidden && !fld.EnforceUniqueValues && fld.InternalName != "ID" && fld.InternalName.ToLower() != "attachments" && !fld.ReadOnlyField && destList.Fields.ContainsField(fld.Title))
+                        // the target list, or are mapped, are copied; ID and Attachments are skipped
+                        // because the target item owns them.
+                        if (!fld.Hidden && !fld.EnforceUniqueValues && fld.InternalName != "ID" && fld.InternalName.ToLower() != "attachments" && !fld.ReadOnlyField && (destList.Fields.ContainsField(fld.Title) || (mappingFieldEnable && srcmappedColumns.Contains(fld.Title))))
                         {
                             try
                             {
@@ -283,8 +283,8 @@ namespace DORNEMEX.Service.Metadata
 
         /// <summary>
         /// Recreates srcCtype on destweb, first recursing up the parent chain until a parent that
-        /// already exists on the target is found. Names are collected from the top missing ancestor
-        /// down, and the loop below creates them in reverse list order.
+        /// already exists on the target is found. Names are collected from srcCtype up to the top
+        /// missing ancestor, and the loop below creates them in reverse list order.
         /// </summary>
         void ContentTypeCreate(SPWeb srcweb, SPWeb destweb, SPContentType srcCtype, SPContentType destctype, SPFieldCollection fldColl)
         {
@@ -295,15 +295,15 @@ namespace DORNEMEX.Service.Metadata
 
             if (destparentCtype == null)
             {
-                parentCtypes.Add(srcCtype.Parent.Name);
+                parentCtypes.Add(srcCtype.Name);
                 // Recursion stops at the first ancestor available on the target; a chain with no
                 // such ancestor would recurse up to the root type.
                 ContentTypeCreate(srcweb, destweb, srcCtype.Parent, destctype, srcCtype.Parent.Fields);
             }
             else
             {
-                // The deepest call adds srcCtype itself after its missing ancestors; with one
-                // missing parent the list becomes [Parent, Child].
+                // The deepest call adds its own type, the top missing ancestor, last; with one
+                // missing parent the list becomes [Child, Parent].
                 parentCtypes.Add(srcCtype.Name);
             }
 
