@@ -182,7 +182,7 @@ namespace DORNEMEX.Service.Metadata
                                 foreach (Microsoft.SharePoint.Taxonomy.TaxonomyFieldValue taxObj in taxValues)
                                 {
                                     int valIndex = foundFieldValue.IndexOf("|") + 1;
-                                    strNewValue += taxObj.Label + foundFieldValue.Substring(valIndex) + ";";
+                                    strNewValue += foundFieldValue.Substring(0, valIndex) + trgtermid.ToString() + ";";
                                 }
                                 fieldValue = fieldValue.Replace(foundFieldValue + ";", strNewValue);
                                 changeFlag = true;
@@ -291,6 +291,7 @@ namespace DORNEMEX.Service.Metadata
                                         catch {
                                         }
                                     }
+                                    tableFieldValue = tableFieldValue.Replace(sourceBaseTerm.Id.ToString(), trgtermid.ToString());
                                     if (changeFlag)
                                         multiLabelTerm.Add(";#" + destTermName + ";#" + trgtermid.ToString() ); 
                                 }
@@ -333,6 +334,7 @@ namespace DORNEMEX.Service.Metadata
                            
                             
                                 multiLabelTerm.Add(";#" + destTermName + ";#" + trgtermid.ToString());
+                            tableFieldValue = tableFieldValue.Replace(sourceBaseTerm.Id.ToString(), trgtermid.ToString());
                         }
 
                     }
@@ -413,7 +415,7 @@ namespace DORNEMEX.Service.Metadata
                             foreach (Microsoft.SharePoint.Taxonomy.TaxonomyFieldValue taxObj in taxValues)
                             {
                                 int valIndex = foundFieldValue.IndexOf("|") + 1;
-                                strNewValue += taxObj.Label + foundFieldValue.Substring(valIndex) + ";";
+                                strNewValue += foundFieldValue.Substring(0, valIndex) + trgtermid.ToString() + ";";
                             }
                             fieldValue = fieldValue.Replace(foundFieldValue + ";", strNewValue);
                             changeFlag = true;
@@ -609,7 +611,7 @@ namespace DORNEMEX.Service.Metadata
             var targetTs = GetTaxonomyStoreTermSet(termStore, TermSet.Name); 
             foreach (var tsGroup in targetTs)
             {
-                foreach (Microsoft.SharePoint.Taxonomy.TaxonomyField field in tsGroup.Site.RootWeb.Fields)
+                foreach (Microsoft.SharePoint.Taxonomy.TaxonomyField field in tsGroup.Site.RootWeb.Fields.OfType<Microsoft.SharePoint.Taxonomy.TaxonomyField>())
                 {
 
                     if (field is Microsoft.SharePoint.Taxonomy.TaxonomyField && (field).Type == Microsoft.SharePoint.SPFieldType.Lookup && ((Microsoft.SharePoint.Taxonomy.TaxonomyItem)tsGroup).Name == field.Group)
@@ -617,7 +619,7 @@ namespace DORNEMEX.Service.Metadata
                         listFields.Add(field);
                     }
                 }
-                foreach (Microsoft.SharePoint.Taxonomy.TaxonomyField field in tsGroup.SiteCollection.RootWeb.Fields)
+                foreach (Microsoft.SharePoint.Taxonomy.TaxonomyField field in tsGroup.SiteCollection.RootWeb.Fields.OfType<Microsoft.SharePoint.Taxonomy.TaxonomyField>())
                 {
 
                     if (field is Microsoft.SharePoint.Taxonomy.TaxonomyField && (field).Type == Microsoft.SharePoint.SPFieldType.Lookup && ((Microsoft.SharePoint.Taxonomy.TaxonomyItem)tsGroup).Name == field.Group)
