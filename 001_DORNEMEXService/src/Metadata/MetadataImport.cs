@@ -24,8 +24,9 @@ namespace DORNEMEX.Service.Metadata
         public DataTable ReadExcelfile(Guid webid, Guid siteId)
         {
             DataTable dt = new DataTable();
-            SPSite site = new SPSite(siteId);
-            SPWeb web = site.OpenWeb(webid);  
+            using (SPSite site = new SPSite(siteId))
+            using (SPWeb web = site.OpenWeb(webid))
+            {
             SPList librarylist = web.Lists["DORNEMEXLibrary"];
             SPQuery queryexcel = new SPQuery();
             queryexcel.ViewFields = "<FieldRef Name='FileLeafRef' />";
@@ -125,10 +126,9 @@ namespace DORNEMEX.Service.Metadata
                             }
                         }
                     }
-                    // Only the first letter of the reference is used, so "B3" gives column 1.
-                    // Two-letter columns such as "AA" map to the same positions as single-letter
-                    // ones.
-                    int cellRef = Convert.ToInt32(c.CellReference.ToString().ToCharArray().First() - 'A');
+                    // The letters of the reference give the column, so "B3" gives column 1 and
+                    // "AA3" gives column 26.
+                    int cellRef = c.CellReference.ToString().TakeWhile(char.IsLetter).Aggregate(0, (acc, ch) => acc * 26 + (char.ToUpperInvariant(ch) - 'A' + 1)) - 1;
                     while (tempRows.Count < cellRef)
                     {
                         tempRows.Add("");
@@ -141,6 +141,7 @@ namespace DORNEMEX.Service.Metadata
             myDoc.Close();
 
             return dt;
+            }
         }
         public int processList(List<string> tempRows, List<List<string>> totalRows, int MaxCol)
         {
