@@ -157,6 +157,7 @@ namespace DORNEMEX.Service.Metadata
                     siteguid = string.Format("{0} WebId='{1}' OR ", siteguid, spw.ID.ToString());
                     siteguid.Trim();
                     siteguid = GetSubSitesGuid(spw, siteguid);
+                    spw.Dispose();
                 }
             }
 
