@@ -20,8 +20,8 @@ namespace DORNEMEX.Service.Metadata
         {
             Guid matchedwebGuid = Guid.Empty, matchedwebGuid2 = Guid.Empty;
 
-            SPSite srcsite = new SPSite(srcsiteid);
-            SPWeb srcweb = srcsite.OpenWeb(srcwebid);
+            using (SPSite srcsite = new SPSite(srcsiteid))
+            using (SPWeb srcweb = srcsite.OpenWeb(srcwebid))
 
             foreach (WebFilterQuery webQuery in filterQueries.webfilterQueries)
             {
