@@ -116,7 +116,8 @@ namespace SPOrganizer.CONTROLTEMPLATES.Pelvera.DORNEMEX
                 // These field names are matched exactly, ignoring case; the string
                 // "SPFileSizeThresholdand" is checked as a date here.
                 if (string.Equals("SPCreatedDate", drpFieldNames.SelectedValue, StringComparison.InvariantCultureIgnoreCase)
-                    || string.Equals("SPFileSizeThresholdand", drpFieldNames.SelectedValue, StringComparison.InvariantCultureIgnoreCase))
+                    || string.Equals("SPFileSizeThresholdand", drpFieldNames.SelectedValue, StringComparison.InvariantCultureIgnoreCase)
+                    || string.Equals("SPDateModified", drpFieldNames.SelectedValue, StringComparison.InvariantCultureIgnoreCase))
                 {
                     DateTime dateValue = DateTime.Now;
                     return DateTime.TryParse(txtValue.Text, out dateValue);
@@ -155,7 +156,7 @@ namespace SPOrganizer.CONTROLTEMPLATES.Pelvera.DORNEMEX
                     || string.Equals("SPDateModified", drpFieldNames.SelectedValue, StringComparison.InvariantCultureIgnoreCase))
                 {
                     // Parses with the current culture and appends a literal Z without converting
-                    // to UTC. SPDateModified is not validated, so bad text throws here.
+                    // to UTC. Unvalidated bad text throws here.
                     return DateTime.Parse(txtValue.Text).ToString("yyyy-MM-ddTHH:mm:ssZ");
                 }
                 else
