@@ -5,6 +5,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -229,7 +230,8 @@ namespace SPOrganizer.Tests
             }
             Assert.Contains("(userAccountControl:1.2.840.113556.1.4.803:=2)", DomainController.Query(ADQueryOptions.DisableUser).Query);
             Assert.Contains("(isDeleted=TRUE)", DomainController.Query(ADQueryOptions.DeletedUser).Query);
-            Assert.Contains("lastlogon>= " + DateTime.Now.AddDays(-7).ToString("yyMMddHH"), DomainController.Query(ADQueryOptions.LastLogOnUser).Query);
+            long cutoff = long.Parse(Regex.Match(DomainController.Query(ADQueryOptions.LastLogOnUser).Query, @"lastlogon>=(\d+)\)").Groups[1].Value);
+            Assert.InRange(DateTime.FromFileTime(cutoff), DateTime.Now.AddDays(-7).AddMinutes(-1), DateTime.Now.AddDays(-7));
             Assert.Contains("(accountExpires>=" + new DateTime(2030, 6, 1).ToFileTime() + ")",
                 new ActiveDirectoryDetail(ADQueryOptions.AccountExpireUser) { FormDate = new DateTime(2030, 6, 1) }.Query);
             Assert.Equal("(&(objectCategory=person)(objectClass=user))", DomainController.Query(ADQueryOptions.AllUsers).Query);

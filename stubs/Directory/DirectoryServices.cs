@@ -72,7 +72,7 @@ namespace SPOrganizer.Layouts.sporganizer
     }
 
     /// <summary>A subtree search under an entry, loading the named attributes.</summary>
-    public class DirectorySearcher
+    public class DirectorySearcher : IDisposable
     {
         private readonly DirectoryEntry searchRoot;
         private readonly string filter;
@@ -103,9 +103,15 @@ namespace SPOrganizer.Layouts.sporganizer
                 return found;
             });
         }
+
+        /// <summary>Nothing to release: each search runs on a connection of its own.</summary>
+        public void Dispose() { }
     }
 
-    public class SearchResultCollection : List<SearchResult> { }
+    public class SearchResultCollection : List<SearchResult>, IDisposable
+    {
+        public void Dispose() { }
+    }
 
     /// <summary>One entry found: its attributes by lower-case name, octet-string values (by the server's schema) as byte[], others as text.</summary>
     public class SearchResult

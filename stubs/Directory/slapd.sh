@@ -42,9 +42,10 @@ directory $data/db
 access to attrs=userPassword by anonymous auth by * none
 access to * by users read by * none
 CONFIG
-# Last logons relative to today, in the form the program's filter compares them with.
-sed -e "s/%LOGON_0%/$(date +%y%m%d%H%M%S.0Z)/" -e "s/%LOGON_1%/$(date -d '-1 day' +%y%m%d%H%M%S.0Z)/" \
-    -e "s/%LOGON_30%/$(date -d '-30 days' +%y%m%d%H%M%S.0Z)/" "$here/users.ldif" > "$data/users.ldif"
+# Last logons relative to today, as file times (100-nanosecond ticks since 1601).
+filetime() { echo $(( ($(date -d "$1" +%s) + 11644473600) * 10000000 )); }
+sed -e "s/%LOGON_0%/$(filetime now)/" -e "s/%LOGON_1%/$(filetime '-1 day')/" \
+    -e "s/%LOGON_30%/$(filetime '-30 days')/" "$here/users.ldif" > "$data/users.ldif"
 slapadd -q -f "$data/slapd.conf" -l "$data/users.ldif"
 slapd -h "ldap://127.0.0.1:$port/" -f "$data/slapd.conf"
 tries=0

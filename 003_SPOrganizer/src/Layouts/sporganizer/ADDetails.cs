@@ -33,7 +33,7 @@ namespace SPOrganizer.Layouts.sporganizer
         /// Users whose lastlogon is not at or after the cutoff match, which includes users who have
         /// never logged on and so have no lastlogon value.
         /// </summary>
-        private const string NonActiveUsersQuery = @"(&(objectCategory=person)(objectClass=user)(!lastlogon>= {0}))";
+        private const string NonActiveUsersQuery = @"(&(objectCategory=person)(objectClass=user)(!lastlogon>={0}))";
         /// <summary>
         /// Values 0 and 9223372036854775807 both mean the account never expires, so they are
         /// excluded before the range test.
@@ -169,9 +169,9 @@ namespace SPOrganizer.Layouts.sporganizer
                     timestampCriteria = daystologon * -1;
                     DateTime dt = DateTime.Now;
                     dt = dt.AddDays(timestampCriteria);
-                    // Formats the cutoff as a two-digit-year timestamp such as 240105093000.0Z;
+                    // Formats the cutoff as a file-time count of 100-nanosecond ticks;
                     // the query's comparison of lastlogon depends on this format.
-                    DaysTologonCriteria_Timestamp = dt.ToString("yyMMddHHmmss.0Z");
+                    DaysTologonCriteria_Timestamp = dt.ToFileTime().ToString();
                     query = string.Format(NonActiveUsersQuery,
                         DaysTologonCriteria_Timestamp);
                     break;
@@ -202,17 +202,21 @@ namespace SPOrganizer.Layouts.sporganizer
                 if (entry != null)
                 {
                     // Only these three attributes are loaded; ADUserDetails reads nothing else.
-                    DirectorySearcher searcher = new DirectorySearcher(entry, Query, new string[] { "samaccountname", "displayName", "objectSid" });
+                    using (DirectorySearcher searcher = new DirectorySearcher(entry, Query, new string[] { "samaccountname", "displayName", "objectSid" }))
+                    {
                     // Tombstone must be set for the deleted-users filter to return deleted
                     // objects.
                     searcher.Tombstone = true;
-                    SearchResultCollection results = searcher.FindAll();
+                    using (SearchResultCollection results = searcher.FindAll())
+                    {
                     if (results.Count > 0)
                     {
                         foreach (SearchResult user in results)
                         {
                             users.Add(new ADUserDetails(user));
                         }
+                    }
+                    }
                     }
                 }
 
