@@ -71,7 +71,7 @@ namespace SPOrganizer.Layouts.sporganizer
                             SPUtility.Redirect("/_layouts/sporganizer/registration.aspx", SPRedirectFlags.Default | SPRedirectFlags.UseSource | SPRedirectFlags.DoNotUseAppPath | SPRedirectFlags.Static, this.Context);
                         }
                     }
-                    using (SPSite spSite1 = SPContext.Current.Site)
+                    SPSite spSite1 = SPContext.Current.Site;
                     {
                         BindData();
 
