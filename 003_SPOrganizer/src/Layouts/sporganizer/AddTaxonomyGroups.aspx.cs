@@ -451,7 +451,7 @@ namespace SPOrganizer.Layouts.sporganizer
                                     TextBox txtGroupName = (TextBox)SPGridView1.Rows[row.RowIndex].FindControl(DornemexCoreConstants.GroupName);
                                     LoggingService.LogError(DornemexCoreConstants.SPOrganizer, ex.Message);
                                     _proxy.AddActionEntry(DornemexCoreConstants.TaxonomyGroups, string.Empty, SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow, DornemexCoreConstants.Status, ex.Message);
-                                    _proxy.AddAuditObjectEntry(txtGroupName.Text.Trim(), taxstore.Name, DornemexCoreConstants.TaxonomyGroups, SPContext.Current.Site.Url);
+                                    _proxy.AddAuditObjectEntry(txtGroupName.Text.Trim(), taxstore != null ? taxstore.Name : string.Empty, DornemexCoreConstants.TaxonomyGroups, SPContext.Current.Site.Url);
                                     _proxy.AddAuditDetailsEntry(DornemexCoreConstants.TaxonomyGroups, string.Empty, txtGroupName.Text.Trim(), DateTime.UtcNow, DornemexCoreConstants.Status, ex.Message);
                                 }
                             }
