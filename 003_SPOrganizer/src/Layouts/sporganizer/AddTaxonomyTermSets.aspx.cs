@@ -309,7 +309,7 @@ namespace SPOrganizer.Layouts.sporganizer
                     }
 
                     //Term store groups
-                    var drpTermGroup = (DropDownList)SPGridView1.Rows[SPGridView1.Rows.Count - 1].FindControl(AppConstants.CONTROL_DRPGROUPNAME);
+                    var drpTermGroup = (DropDownList)e.Row.FindControl(AppConstants.CONTROL_DRPGROUPNAME);
 
                     foreach (Group group in taxstore.Groups)
                     {
@@ -568,11 +568,12 @@ namespace SPOrganizer.Layouts.sporganizer
                     if (updateDT.Rows.Count > 0)
                     {
                         // i is 1-based and indexes the snapshot as i - 1. index is 0-based and
-                        // indexes the grid rows. The two move together only while no row throws.
+                        // indexes the grid rows, and is set from i at the start of each pass.
                         for (int i = 1; i <= updateDT.Rows.Count; i++)
                         {
                             try
                             {
+                                index = i - 1;
                                 //Term set
                                 var txtTermSetName = (TextBox)SPGridView1.Rows[index].FindControl(AppConstants.CONTROL_TXTTERMSETNAME);
 
@@ -687,7 +688,7 @@ namespace SPOrganizer.Layouts.sporganizer
 
                                 chkAvailableTag.Checked = bool.Parse(isAvailableForTagging);
 
-                                // index moves forward only after a row has been fully restored.
+                                // index moves forward here and is set again from i on the next pass.
                                 index = index + 1;
                             }
                             catch (Exception ex)
@@ -859,6 +860,17 @@ namespace SPOrganizer.Layouts.sporganizer
                             // This per-row catch lets the remaining ticked rows carry on after one
                             // fails. The audit entries here use the names captured for the row.
                             LoggingService.LogError(AppConstants.LOGGING_AREA_ADDTAXONOMYTERMSETS, ex.Message);
+                            if (taxstore != null)
+                            {
+                                try
+                                {
+                                    taxstore.RollbackAll();
+                                }
+                                catch (Exception rollbackEx)
+                                {
+                                    LoggingService.LogError(AppConstants.LOGGING_AREA_ADDTAXONOMYTERMSETS, rollbackEx.Message);
+                                }
+                            }
                             //Audit details
                             DORNEMEXServiceClient.AddActionEntry(AppConstants.LOGGING_AREA_ADDTAXONOMYTERMSETS, string.Empty,
                                                         SPContext.Current.Web.CurrentUser.LoginName,
