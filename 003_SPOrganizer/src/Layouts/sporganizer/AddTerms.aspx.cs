@@ -968,6 +968,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         {
                             try
                             {
+                                i = j - 1;
                                 var txbTermLabel = (TextBox)SPGridView1.Rows[i].FindControl(Constants.TermLabelID);
                                 var drpTermStoreName = (DropDownList)SPGridView1.Rows[i].FindControl(Constants.drpTermStoreID);
                                 var drpGroupName = (DropDownList)SPGridView1.Rows[i].FindControl(Constants.drpGroupID);
@@ -1124,9 +1125,8 @@ namespace SPOrganizer.Layouts.sporganizer
                                 // btnAddNewRow_OnClick ("True"/"False"); bool.Parse accepts both,
                                 // but it throws on empty text, which skips the rest of that row.
                                 chkAvailableForTagging.Checked = bool.Parse(chkAvailableForTaggingValue);
-                                // The grid-row index advances only after a row is fully restored.
-                                // A failure partway through leaves i unchanged, so every later
-                                // saved row j is applied to grid row j-2 instead of j-1.
+                                // The grid-row index is taken from j at the start of each row, so
+                                // a failure partway through one row does not shift later rows.
                                 i = i + 1;
                             }
                             catch (Exception ex)
