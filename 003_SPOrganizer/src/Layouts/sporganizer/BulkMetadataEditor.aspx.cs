@@ -101,7 +101,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         SPUtility.Redirect(SPOHelper.defaultpageurl, SPRedirectFlags.RelativeToLayoutsPage, Context);
                     }
                 }
-                SPWeb web = SPContext.Current.Web;
+                SPWeb web = SPContext.Current.Site.OpenWeb(SPContext.Current.Web.ID);
                 try
                 {
                     // Only user-visible, non-application lists are offered, and discussion boards
