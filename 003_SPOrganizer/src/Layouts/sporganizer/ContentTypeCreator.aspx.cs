@@ -344,7 +344,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         DropDownList drptyped = (DropDownList)SPGridView1.Rows[rowcount].FindControl(Constants.TXT_NEW_GROUP);
                         TextBox newgroupnametyped = (TextBox)SPGridView1.Rows[rowcount].FindControl(Constants.NEWGROUPNAMECRE);
 
-                        string GroupName = ((DropDownList)SPGridView1.Rows[rowcount].FindControl(Constants.DROPDOWN_GROUP)).SelectedItem.Text;
+                        string GroupName = drpgrouptyped.Items[int.Parse(prevdt.Rows[i - 1][Constants.DROPDOWN_GROUP].ToString())].Text;
 
                         List<string> ctypes = new List<string>();
 
