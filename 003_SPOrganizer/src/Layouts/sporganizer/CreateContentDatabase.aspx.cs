@@ -153,6 +153,10 @@ namespace SPOrganizer.Layouts.sporganizer
                         return;
                     }
                 }
+                catch (System.Threading.ThreadAbortException)
+                {
+                    throw;
+                }
                 catch (Exception ex)
                 {
                     LoggingService.LogError(ApplicationConstants.ProductName, ex.Message);
