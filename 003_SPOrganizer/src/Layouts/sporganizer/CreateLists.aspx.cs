@@ -384,10 +384,18 @@ namespace SPOrganizer.Layouts.sporganizer
                                 DropDownList_SPGridView1.ClearSelection();
                                 // The saved index must lie within the rebound dropdown's items;
                                 // otherwise the exception is logged and that row is skipped.
-                                DropDownList_SPGridView1.Items[int.Parse(dt.Rows[i - 1]["selectedTemplateIndex"].ToString())].Selected = true;
+                                int templateIndex = int.Parse(dt.Rows[i - 1]["selectedTemplateIndex"].ToString());
+                                if (templateIndex >= 0)
+                                {
+                                    DropDownList_SPGridView1.Items[templateIndex].Selected = true;
+                                }
                                 txtbx.Text = dt.Rows[i - 1]["listname"].ToString();
                                 RadioButtonList1.ClearSelection();
-                                RadioButtonList1.Items[int.Parse(dt.Rows[i - 1]["desc"].ToString())].Selected = true;
+                                int quickLaunchIndex = int.Parse(dt.Rows[i - 1]["desc"].ToString());
+                                if (quickLaunchIndex >= 0)
+                                {
+                                    RadioButtonList1.Items[quickLaunchIndex].Selected = true;
+                                }
                                 rowIndex++;
                             }
                             catch (Exception dbexception)
