@@ -198,6 +198,10 @@ namespace SPOrganizer.Layouts.sporganizer
                         return;
                     }
                 }
+                catch (System.Threading.ThreadAbortException)
+                {
+                    throw;
+                }
                 catch (Exception ex)
                 {
                     global::SPOrganizer.Common.Model.LoggingService.LogError(Constants.AdminFeature, ex.Message);
