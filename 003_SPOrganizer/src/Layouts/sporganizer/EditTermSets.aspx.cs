@@ -361,6 +361,7 @@ namespace SPOrganizer.Layouts.sporganizer
             {
                 try
                 {
+                    objTermSet = null;
                     // Only rows whose selection checkbox is ticked are saved. All others are left
                     // unchanged.
                     CheckBox isSelected = row.FindControl(PageStrings.ControlChkTerm()) as CheckBox;
@@ -466,9 +467,11 @@ namespace SPOrganizer.Layouts.sporganizer
                     // Any failure for a row is logged and written as the same three failed-save
                     // entries, then the loop moves to the next row.
                     global::SPOrganizer.Common.Model.LoggingService.LogError(PageStrings.ErrorEditTermSets(), ex.Message);
+                    string strFailedSetName = objTermSet != null ? objTermSet.Name : "";
+                    string strFailedGroupName = objTermSet != null ? objTermSet.Group.Name : "";
                     objDORNEMEXServiceApplicationProxy.AddActionEntry(PageStrings.ActionUpdate(), "", Microsoft.SharePoint.SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow, PageStrings.AuditTaxonomySaveFailed(), ex.Message);
-                    objDORNEMEXServiceApplicationProxy.AddAuditObjectEntry(objTermSet.Name, objTermSet.Group.Name, PageStrings.ActionUpdate(), Microsoft.SharePoint.SPContext.Current.Site.Url);
-                    objDORNEMEXServiceApplicationProxy.AddAuditDetailsEntry(PageStrings.ActionUpdate(), "", objTermSet.Name, DateTime.UtcNow, PageStrings.AuditTaxonomySaveFailed(), ex.Message);
+                    objDORNEMEXServiceApplicationProxy.AddAuditObjectEntry(strFailedSetName, strFailedGroupName, PageStrings.ActionUpdate(), Microsoft.SharePoint.SPContext.Current.Site.Url);
+                    objDORNEMEXServiceApplicationProxy.AddAuditDetailsEntry(PageStrings.ActionUpdate(), "", strFailedSetName, DateTime.UtcNow, PageStrings.AuditTaxonomySaveFailed(), ex.Message);
                 }
             }
             // The message script is registered once after all rows, whatever their outcome.
