@@ -202,6 +202,15 @@ namespace SPOrganizer.Layouts.sporganizer
                             catch (Exception exception2)
                             {
                                 LoggingService.LogError(LoggingCategory.ApplicationPage, exception2.Message);
+                                if (dt.Rows.Count > i)
+                                {
+                                    dt.Rows.RemoveAt(i);
+                                    dt.AcceptChanges();
+                                    this.ViewState["DataTable"] = dt;
+                                    SPGridView1.DataSource = dt.DefaultView;
+                                    SPGridView1.DataBind();
+                                    BindGridView();
+                                }
                             }
 
 
@@ -283,6 +292,15 @@ namespace SPOrganizer.Layouts.sporganizer
                                     catch (Exception exception3)
                                     {
                                         LoggingService.LogError(LoggingCategory.ApplicationPage, exception3.Message);
+                                        if (dt.Rows.Count > i)
+                                        {
+                                            dt.Rows.RemoveAt(i);
+                                            dt.AcceptChanges();
+                                            this.ViewState["DataTable"] = dt;
+                                            SPGridView1.DataSource = dt.DefaultView;
+                                            SPGridView1.DataBind();
+                                            BindGridView();
+                                        }
                                     }
 
                                 }
@@ -539,6 +557,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         {
                             proxy.AddAuditObjectEntry(selectedTerm.Name, selectedTerm.TermSet.Name, Operation.Edit, SPContext.Current.Site.Url);
                             proxy.AddAuditDetailsEntry(Operation.Edit, "", selectedTerm.Name, DateTime.UtcNow, GlobalSettings.Failure, ex.Message);
+                            selectedTerm.TermStore.RollbackAll();
                         }
                     }
 
