@@ -260,15 +260,16 @@ namespace SPOrganizer.Layouts.sporganizer
 
                 SPWeb rootWeb = SPContext.Current.Web;
 
-                // Lists.Add throws if a list with this name already exists, so a run that failed
-                // before the delete below leaves the library behind and blocks later imports until
-                // it is removed.
+                // Lists.Add throws if a list with this name already exists, so the library is
+                // removed in the finally block below even when a later step fails.
                 rootWeb.Lists.Add(DORNEMEXConstants.SplitConstants.TEMP_LIST_NAME, DORNEMEXConstants.SplitConstants.TEMP_LIST_DESCRIPTION, SPListTemplateType.DocumentLibrary);
 
                 rootWeb.Update();
 
                 SPList list = rootWeb.Lists[DORNEMEXConstants.SplitConstants.TEMP_LIST_NAME];
 
+                try
+                {
                 list.RootFolder.Files.Add(DORNEMEXConstants.SplitConstants.TEMP_LIST_FILE_NAME, importsheet.PostedFile.InputStream, false);
 
                 DORNEMEXServiceApplicationProxy proxy = DORNEMEXServiceClient.GetProxy();
@@ -288,16 +289,19 @@ namespace SPOrganizer.Layouts.sporganizer
                 SPListItemCollection col = list.GetItems(query);
 
                 // Assumes the query returns at least one item; if the service has already removed
-                // the file, col[0] throws and the temp list is not deleted.
+                // the file, col[0] throws and the temp list is deleted in the finally block.
                 SPFile file = col[0].File;
 
                 // The file is deleted before its library so the temp data is gone even though
                 // list.Delete would also remove it.
                 file.Delete();
-
+                }
+                finally
+                {
                 list.Delete();
 
                 rootWeb.Update();
+                }
 
                 ClientScript.RegisterClientScriptBlock(Page.GetType(), DORNEMEXConstants.SUBMIT_TEXT + DORNEMEXConstants.SCRIPT_FILE, DORNEMEXConstants.LITERAL_SCRIPT_TEXT, true);
 
