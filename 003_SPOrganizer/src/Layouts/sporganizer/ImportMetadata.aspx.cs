@@ -103,28 +103,34 @@ namespace SPOrganizer.Layouts.sporganizer
             currentweb.Lists.Add(BuildConstants.EXCELLIST_NAME, BuildConstants.EXCELLIST_DESC, SPListTemplateType.GenericList);
             currentweb.Update();
             SPList excelsheet = currentweb.Lists[BuildConstants.EXCELLIST_NAME];
-            excelsheet.RootFolder.Files.Add(BuildConstants.EXCELSHEET_NAME, importsheet.PostedFile.InputStream, false);
+            try
+            {
+                SPFile storedfile = excelsheet.RootFolder.Files.Add(BuildConstants.EXCELSHEET_NAME, importsheet.PostedFile.InputStream, false);
 
 
 
-            DORNEMEXServiceApplicationProxy proxy = DORNEMEXServiceClient.GetProxy();
-            // The import runs in the service application against the sheet just stored, using the
-            // site and web IDs and the caller's login name.
-            proxy.ImportMetadata(currentsite.ID, currentweb.ID, currentweb.CurrentUser.LoginName);
+                DORNEMEXServiceApplicationProxy proxy = DORNEMEXServiceClient.GetProxy();
+                // The import runs in the service application against the sheet just stored, using the
+                // site and web IDs and the caller's login name.
+                proxy.ImportMetadata(currentsite.ID, currentweb.ID, currentweb.CurrentUser.LoginName);
 
 
-            SPQuery query = new SPQuery();
-            query.ViewFields = BuildConstants.EXCELLIST_QUERY;
-            query.Query = BuildConstants.EXCEL_LIST_QUERY;
-            // Only the first matching item is read; if none is found, indexing item 0 throws.
-            query.RowLimit = 1;
-            SPListItemCollection excelcollection = excelsheet.GetItems(query);
-            SPFile fileid = excelcollection[0].File;
-            // The stored file and the temporary list are both removed once the import call
-            // returns, so the next import can create the list again.
-            fileid.Delete();
-            excelsheet.Delete();
-            currentweb.Update();
+                SPQuery query = new SPQuery();
+                query.ViewFields = BuildConstants.EXCELLIST_QUERY;
+                query.Query = BuildConstants.EXCEL_LIST_QUERY;
+                // Only the first matching item is read; if none is found, the stored file is used.
+                query.RowLimit = 1;
+                SPListItemCollection excelcollection = excelsheet.GetItems(query);
+                SPFile fileid = excelcollection.Count > 0 ? excelcollection[0].File : storedfile;
+                // The stored file and the temporary list are both removed once the import call
+                // returns or fails, so the next import can create the list again.
+                fileid.Delete();
+            }
+            finally
+            {
+                excelsheet.Delete();
+                currentweb.Update();
+            }
             SPUtility.Redirect(BuildConstants.TEMPLATESELECTORLOGSPAGE, SPRedirectFlags.Default, Context);
 
 
