@@ -173,7 +173,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         }
                         // The close-dialog script is registered before the dialog check so it is
                         // in place for either path.
-                        Page.ClientScript.RegisterClientScriptBlock(this.Page.GetType(), Constants.CONST_CLOSEDIALOG_KEY, Constants.CONST_CLOSEDIALOG_SCRIPT, true); if (IsDialog())
+                        Page.ClientScript.RegisterClientScriptBlock(this.Page.GetType(), Constants.CONST_CLOSEDIALOG_KEY, Constants.CONST_CLOSEDIALOG_SCRIPT, true); if (IsDialog() && successes.Contains(true))
                         {
                             // In dialog mode the success script is written and the response ended
                             // inside ShowSuccessMessage, so the return is reached only if that
