@@ -109,6 +109,28 @@ namespace SPOrganizer.Layouts.sporganizer
         {
         }
         #endregion
+
+        /// <summary>
+        /// Sites and webs opened while handling the request. They are released in reverse order
+        /// when the page unloads.
+        /// </summary>
+        private readonly List<IDisposable> openedObjects = new List<IDisposable>();
+
+        private T Track<T>(T item) where T : IDisposable
+        {
+            openedObjects.Add(item);
+            return item;
+        }
+
+        protected override void OnUnload(EventArgs e)
+        {
+            for (int i = openedObjects.Count - 1; i >= 0; i--)
+            {
+                openedObjects[i].Dispose();
+            }
+            openedObjects.Clear();
+            base.OnUnload(e);
+        }
         protected void Page_Load(object sender, EventArgs e)
         {
             
@@ -198,16 +220,17 @@ namespace SPOrganizer.Layouts.sporganizer
                 {
                     drpDestSite.Items.Add(site.Url);
                     drpsrcsite.Items.Add(site.Url);
+                    site.Dispose();
                 }
                 emptyLiteral.Visible = true;
                 // Both site dropdowns start from the same web application, so source and
                 // destination default to the same site collection.
-                SPSite destsite = new SPSite(drpDestSite.Items[0].Text);
-                SPSite srcsite = new SPSite(drpsrcsite.Items[0].Text);
+                SPSite destsite = Track(new SPSite(drpDestSite.Items[0].Text));
+                SPSite srcsite = Track(new SPSite(drpsrcsite.Items[0].Text));
                 var alldestweb = from web in destsite.AllWebs.Cast<SPWeb>()
-                                 select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                                 select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
                 var allsrcweb = from web in srcsite.AllWebs.Cast<SPWeb>()
-                                select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                                select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
 
 
                 drpSrcWeb.DataSource = allsrcweb.ToList();
@@ -222,8 +245,8 @@ namespace SPOrganizer.Layouts.sporganizer
                 drpDestinationWeb.DataTextField = GlobalVariable.Url;
                 drpDestinationWeb.DataValueField = GlobalVariable.RelURL;
                 drpDestinationWeb.DataBind();
-                SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.Items[0].Value);
-                SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.Items[0].Value);
+                SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.Items[0].Value));
+                SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.Items[0].Value));
                 srcweb.AllowUnsafeUpdates = true;
                 destweb.AllowUnsafeUpdates = true;
                 // Destination and source candidates exclude application lists, hidden lists and
@@ -357,10 +380,10 @@ namespace SPOrganizer.Layouts.sporganizer
             lstSelectedLsts.Items.Clear();
             grdUpdateDetails.Visible = false;
             emptyLiteral.Visible = true;
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
             var destList = destweb.Lists[drpDestList.SelectedItem.Text];
             if (destList.BaseType != SPBaseType.DocumentLibrary)
             {
@@ -460,11 +483,11 @@ namespace SPOrganizer.Layouts.sporganizer
             emptyLiteral.Visible = false;
             lt = null;
                      
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
             // destWeb is opened here by URL text and opened again inside the delegate by
             // server-relative value. The delegate uses the second one.
-            var destWeb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Text);
+            var destWeb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Text));
 
             // The merge runs inside an SPLongOperation so the browser shows the wait page while
             // the farm service call completes. The delegate always ends the operation at the
@@ -508,17 +531,16 @@ namespace SPOrganizer.Layouts.sporganizer
                     List<Guid> srclistguidlst = new List<Guid>();
                     List<Guid> srcsitecollguidlst = new List<Guid>();
 
-                    SPWeb srcweb = srcsite.OpenWeb(this.drpSrcWeb.SelectedItem.Value);
-                    destWeb = destsite.OpenWeb(this.drpDestinationWeb.SelectedItem.Value);
+                    SPWeb srcweb = Track(srcsite.OpenWeb(this.drpSrcWeb.SelectedItem.Value));
+                    destWeb = Track(destsite.OpenWeb(this.drpDestinationWeb.SelectedItem.Value));
                     foreach (ListItem li in lstSelectedLsts.Items)
                     {
-                        // Each selected entry's Value is read as underscore-separated parts: index
-                        // 1 is the source web ID and the last part is the source site collection
-                        // ID. This only holds if the separator written in btnAdd_Click splits on
-                        // '_' and the list title contains no underscore. Guid strings use hyphens,
-                        // so they never split.
+                        // Each selected entry's Value is read as underscore-separated parts: the
+                        // part before the last is the source web ID and the last part is the source
+                        // site collection ID. This only holds if the separator written in
+                        // btnAdd_Click splits on '_'. Guid strings use hyphens, so they never split.
                         String[] ids = li.Value.Split('_');
-                        string srcweb1 = ids[1];
+                        string srcweb1 = ids[ids.Length - 2];
                         // srclistguidlst holds web IDs, one per selected list and in the same
                         // order as selectedListName and srcsitecollguidlst. The service pairs
                         // these by position.
@@ -561,8 +583,8 @@ namespace SPOrganizer.Layouts.sporganizer
         /// </summary>
         protected void grdUpdateDetails_OnRowDataBound(object sender, GridViewRowEventArgs e)
         {
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
             emptyLiteral.Visible = false;
             if (e.Row.RowType == DataControlRowType.DataRow)
             {
@@ -597,10 +619,10 @@ namespace SPOrganizer.Layouts.sporganizer
         protected DataTable GetDropDownData()
         {
             emptyLiteral.Visible = false;
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
             DataTable dt = new DataTable();
             dt.Columns.Add(GlobalVariable.ListDstColumnName);
             dt.Columns.Add(GlobalVariable.ListSrcColumn);
@@ -615,9 +637,9 @@ namespace SPOrganizer.Layouts.sporganizer
             {
 
                 String[] ids = li.Value.Split('_');
-                string srcwebid = ids[1];
-                SPSite srcsitecoll = new SPSite(new Guid(ids.Last()));
-                SPWeb srcweb1 = srcsitecoll.OpenWeb(new Guid(srcwebid));
+                string srcwebid = ids[ids.Length - 2];
+                SPSite srcsitecoll = Track(new SPSite(new Guid(ids.Last())));
+                SPWeb srcweb1 = Track(srcsitecoll.OpenWeb(new Guid(srcwebid)));
                 SPList srcList = srcweb1.Lists[li.Text];
                 SPView view1 = srcList.DefaultView;
                 SPViewFieldCollection viewfieldcol1 = view1.ViewFields;
@@ -663,10 +685,10 @@ namespace SPOrganizer.Layouts.sporganizer
         protected void drpSrcWeb_OnSelectedIndexChanged(object sender, EventArgs e)
         {
             emptyLiteral.Visible = false;
-            SPSite srcsite = new SPSite(this.drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(this.drpDestSite.SelectedItem.Text);
-            SPWeb srcweb = srcsite.OpenWeb(this.drpSrcWeb.SelectedItem.Value);
-            SPWeb destweb = destsite.OpenWeb(this.drpDestinationWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(this.drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(this.drpDestSite.SelectedItem.Text));
+            SPWeb srcweb = Track(srcsite.OpenWeb(this.drpSrcWeb.SelectedItem.Value));
+            SPWeb destweb = Track(destsite.OpenWeb(this.drpDestinationWeb.SelectedItem.Value));
             var destList = destweb.Lists[this.drpDestList.SelectedItem.Text];
             srcweb.AllowUnsafeUpdates = true;
             destweb.AllowUnsafeUpdates = true;
@@ -770,10 +792,10 @@ namespace SPOrganizer.Layouts.sporganizer
             drpDestList.Items.Clear();
             grdUpdateDetails.Visible = false;
             emptyLiteral.Visible = true;
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
             srcweb.AllowUnsafeUpdates = true;
             destweb.AllowUnsafeUpdates = true;
             var destliststmp = from lst in destweb.Lists.Cast<SPList>().Where(lst => !lst.IsApplicationList && !lst.Hidden && lst.BaseTemplate != SPListTemplateType.UserInfo)
@@ -998,10 +1020,10 @@ namespace SPOrganizer.Layouts.sporganizer
             foreach (ListItem li in lstSelectedLsts.Items)
             {
                 String[] ids = li.Value.Split('_');
-                string srcweb = ids[1];
+                string srcweb = ids[ids.Length - 2];
 
-                SPSite srcsitecoll = new SPSite(new Guid(ids.Last()));
-                SPWeb srcweb1 = srcsitecoll.OpenWeb(new Guid(srcweb));
+                SPSite srcsitecoll = Track(new SPSite(new Guid(ids.Last())));
+                SPWeb srcweb1 = Track(srcsitecoll.OpenWeb(new Guid(srcweb)));
                 SPList srcList = srcweb1.Lists[li.Text];
                 var queryGenerator = new global::SPOrganizer.Common.Model.ListItemQueryGenerator(srcList, listOfQueryBuilder);
                 queryString.Add(queryGenerator.GetCAMLQuery());
@@ -1015,10 +1037,10 @@ namespace SPOrganizer.Layouts.sporganizer
         {
             emptyLiteral.Visible = false;
             grdUpdateDetails.Visible = true;
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
             int[] selectionList = lstSrcList.GetSelectedIndices();
             foreach (int t in selectionList)
             {
@@ -1049,9 +1071,9 @@ namespace SPOrganizer.Layouts.sporganizer
             {
                 ListItem li1 = (ListItem)li;
                 String[] ids = li1.Value.Split('_');
-                string srcweb1 = ids[1];
-                SPSite srcsitecoll = new SPSite(new Guid(ids.Last()));
-                SPWeb srcweb2 = srcsitecoll.OpenWeb(new Guid(ids[1]));
+                string srcweb1 = ids[ids.Length - 2];
+                SPSite srcsitecoll = Track(new SPSite(new Guid(ids.Last())));
+                SPWeb srcweb2 = Track(srcsitecoll.OpenWeb(new Guid(ids[ids.Length - 2])));
                 SPList srcList = srcweb2.Lists[li1.Text];
                 SPView view = srcList.DefaultView;
                 SPViewFieldCollection viewfieldcol = view.ViewFields;
@@ -1082,10 +1104,10 @@ namespace SPOrganizer.Layouts.sporganizer
             emptyLiteral.Visible = false;
             grdUpdateDetails.Visible = true;
 
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
-            SPWeb destweb = destsite.OpenWeb(drpDestSite.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestSite.SelectedItem.Value));
             // Selected values are copied out first and removed afterwards. Removing by index
             // inside the first loop would shift the remaining indices.
             int[] selectedItems = lstSelectedLsts.GetSelectedIndices();
@@ -1114,11 +1136,11 @@ namespace SPOrganizer.Layouts.sporganizer
             {
                 ListItem li1 = (ListItem)li;
                 String[] ids = li1.Value.Split('_');
-                // srcweb1 is not used to open anything; the web is opened from ids[1] and the site
-                // from the last part.
+                // srcweb1 is not used to open anything; the web is opened from the part before the
+                // last and the site from the last part.
                 string srcweb1 = ids.Last();
-                SPSite srcsitecoll = new SPSite(new Guid(ids.Last()));
-                SPWeb srcweb2 = srcsitecoll.OpenWeb(new Guid(ids[1]));
+                SPSite srcsitecoll = Track(new SPSite(new Guid(ids.Last())));
+                SPWeb srcweb2 = Track(srcsitecoll.OpenWeb(new Guid(ids[ids.Length - 2])));
                 SPList srcList = srcweb2.Lists[li1.Text];
                 SPView view = srcList.DefaultView;
                 SPViewFieldCollection viewfieldcol = view.ViewFields;
@@ -1153,17 +1175,17 @@ namespace SPOrganizer.Layouts.sporganizer
             emptyLiteral.Visible = true;
             lstSelectedLsts.Items.Clear();
             drpDestinationWeb.Items.Clear();
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
             var alldestweb = from web in destsite.AllWebs.Cast<SPWeb>()
-                             select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                             select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
             drpDestinationWeb.DataSource = alldestweb.ToList();
             drpDestinationWeb.DataMember = GlobalVariable.RelURL;
             drpDestinationWeb.DataTextField = GlobalVariable.Url;
             drpDestinationWeb.DataValueField = GlobalVariable.RelURL;
             drpDestinationWeb.DataBind();
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
             var destliststmp = from lst in destweb.Lists.Cast<SPList>().Where(lst => !lst.IsApplicationList && !lst.Hidden && lst.BaseTemplate != SPListTemplateType.UserInfo)
                                select new { Id = lst.ID, Title = lst.Title };
             drpDestList.DataSource = destliststmp.ToList();
@@ -1289,17 +1311,17 @@ namespace SPOrganizer.Layouts.sporganizer
         {
 
             drpSrcWeb.Items.Clear();
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
             var allsrcweb = from web in srcsite.AllWebs.Cast<SPWeb>()
-                            select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                            select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
             drpSrcWeb.DataSource = allsrcweb.ToList();
             drpSrcWeb.DataMember = GlobalVariable.RelURL;
             drpSrcWeb.DataTextField = GlobalVariable.Url;
             drpSrcWeb.DataValueField = GlobalVariable.RelURL;
             drpSrcWeb.DataBind();
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
             var destList = destweb.Lists[drpDestList.SelectedItem.Text];
             switch ((destList.BaseType))
             {
@@ -1397,20 +1419,21 @@ namespace SPOrganizer.Layouts.sporganizer
             foreach (SPSite site in webapp.Sites)
             {
                 drpDestSite.Items.Add(site.Url);
+                site.Dispose();
             }
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
             // SelectedItem after Items.Add with no selection is the first site. A web application
             // without sites leaves it null.
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
             var alldestweb = from web in destsite.AllWebs.Cast<SPWeb>()
-                             select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                             select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
             drpDestinationWeb.DataSource = alldestweb.ToList();
             drpDestinationWeb.DataMember = GlobalVariable.RelURL;
             drpDestinationWeb.DataTextField = GlobalVariable.Url;
             drpDestinationWeb.DataValueField = GlobalVariable.RelURL;
             drpDestinationWeb.DataBind();
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
             var destliststmp = from lst in destweb.Lists.Cast<SPList>().Where(lst => !lst.IsApplicationList && !lst.Hidden && lst.BaseTemplate != SPListTemplateType.UserInfo)
                                select new { Id = lst.ID, Title = lst.Title };//Added BaseTemplate for #1330
             drpDestList.DataSource = destliststmp.ToList();
@@ -1538,7 +1561,7 @@ namespace SPOrganizer.Layouts.sporganizer
 
             SPWebApplication webapp = SPWebService.ContentService.WebApplications[drpsrcwebapp.SelectedItem.Text];
             drpsrcsite.Items.Clear();
-            foreach (SPSite site in webapp.Sites)
+            foreach (SPSite site in webapp.Sites.Cast<SPSite>().Select(s => Track(s)))
             {
 
 
@@ -1546,17 +1569,17 @@ namespace SPOrganizer.Layouts.sporganizer
 
 
             }
-            SPSite srcsite = new SPSite(drpsrcsite.SelectedItem.Text);
-            SPSite destsite = new SPSite(drpDestSite.SelectedItem.Text);
+            SPSite srcsite = Track(new SPSite(drpsrcsite.SelectedItem.Text));
+            SPSite destsite = Track(new SPSite(drpDestSite.SelectedItem.Text));
             var allsrcweb = from web in srcsite.AllWebs.Cast<SPWeb>()
-                            select new { Id = web.ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
+                            select new { Id = Track(web).ID, Url = web.Url, RelURL = web.ServerRelativeUrl };
             drpSrcWeb.DataSource = allsrcweb.ToList();
             drpSrcWeb.DataMember = GlobalVariable.RelURL;
             drpSrcWeb.DataTextField = GlobalVariable.Url;
             drpSrcWeb.DataValueField = GlobalVariable.RelURL;
             drpSrcWeb.DataBind();
-            SPWeb destweb = destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value);
-            SPWeb srcweb = srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value);
+            SPWeb destweb = Track(destsite.OpenWeb(drpDestinationWeb.SelectedItem.Value));
+            SPWeb srcweb = Track(srcsite.OpenWeb(drpSrcWeb.SelectedItem.Value));
             var destList = destweb.Lists[drpDestList.SelectedItem.Text];
             if (destList.BaseType != SPBaseType.DocumentLibrary)
             {
