@@ -171,7 +171,7 @@ namespace SPOrganizer.Layouts.sporganizer
 
             // Disposing SPContext.Current.Site is not expected by SharePoint; the context object
             // is still used later in the request.
-            using (SPSite loSite = SPContext.Current.Site)
+            SPSite loSite = SPContext.Current.Site;
             {
                 var loDORNEMEXProxy = DORNEMEX.Service.DORNEMEXServiceClient.GetProxy();
                 if (loDORNEMEXProxy != null)
@@ -186,7 +186,7 @@ namespace SPOrganizer.Layouts.sporganizer
         private void loadDel()
         {
 
-            using (SPSite loSite = SPContext.Current.Site)
+            SPSite loSite = SPContext.Current.Site;
             {
                 var loDORNEMEXProxy = DORNEMEX.Service.DORNEMEXServiceClient.GetProxy();
                 if (loDORNEMEXProxy != null)
