@@ -135,7 +135,7 @@ namespace SPOrganizer.Layouts.sporganizer
             SPFarm farms = SPFarm.Local;
             var feature = farms.FeatureDefinitions.GetValue<SPFeatureDefinition>(SPOHelper.SPOServiceFeatureGuid);
             // True only when the farm-level definition is Online.
-            return feature.Status == SPObjectStatus.Online;
+            return feature != null && feature.Status == SPObjectStatus.Online;
         }
     }
 }
