@@ -148,9 +148,12 @@ namespace SPOrganizer.Layouts.sporganizer
                     drpdestgrup.Items.Add(group.Name);
                 }
                 
-                // The default destination is the second group, so at least two site groups must
-                // exist or this throws.
-                drpdestgrup.SelectedIndex = 1;
+                // The default destination is the second group when at least two site groups
+                // exist.
+                if (drpdestgrup.Items.Count > 1)
+                {
+                    drpdestgrup.SelectedIndex = 1;
+                }
                 chkboxusers.Items.Clear();
                 // The users list is filled from the first group to match the source list's default
                 // selection, so at least one group must exist.
