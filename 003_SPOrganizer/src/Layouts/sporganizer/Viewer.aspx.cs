@@ -565,10 +565,13 @@ namespace SPOrganizer.Layouts.sporganizer
                             // a matching URL. The content type is then resolved in that web by Id.
                             foreach (SPWeb web1 in site.AllWebs)
                             {
-                                if (web1.ServerRelativeUrl == usage.Url)
+                                using (web1)
                                 {
-                                    var ss = web1.ContentTypes[usage.Id];
-                                    ctList.Add(ss.Name);
+                                    if (web1.ServerRelativeUrl == usage.Url)
+                                    {
+                                        var ss = web1.ContentTypes[usage.Id];
+                                        ctList.Add(ss.Name);
+                                    }
                                 }
                             }
                         }
@@ -654,6 +657,9 @@ namespace SPOrganizer.Layouts.sporganizer
                             Response.End();
                         }
                     }
+                }
+                catch (System.Threading.ThreadAbortException)
+                {
                 }
                 catch (Exception exc)
                 {
