@@ -118,10 +118,10 @@ namespace SPOrganizer.Layouts.sporganizer
                     }
                 }
 
-                // This disposes the context web while the request still uses it; later calls in
-                // the same request read SPContext.Current.Web again rather than keeping this
-                // reference.
-                using (var siteColl = Microsoft.SharePoint.SPContext.Current.Web)
+                // The context web is not disposed here because the request still uses it; later
+                // calls in the same request read SPContext.Current.Web again rather than keeping
+                // this reference.
+                var siteColl = Microsoft.SharePoint.SPContext.Current.Web;
                 {
                     var listCollection = siteColl.Lists;
                     // External lists, application lists and hidden lists are left out, so neither
@@ -515,6 +515,8 @@ namespace SPOrganizer.Layouts.sporganizer
             catch (Exception ex)
             {
                 LoggingService.LogError("SPOrgLogging", ex.Message);
+                litErrorText.Text = ex.Message;
+                btnOK.Enabled = true;
             }
 
 
