@@ -226,6 +226,7 @@ namespace SPOrganizer.Layouts.sporganizer
                     // replacing earlier text.
                     exception += "serviceProxy exception.are you sure that this farm have DORNEMEX services installed?" + x.Message;
                     LoggingService.LogError(ULSCategory.SpOrganizer, x.Message);
+                    SPUtility.TransferToErrorPage(x.Message);
                 }
         }
 
