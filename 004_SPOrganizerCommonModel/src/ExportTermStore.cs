@@ -52,6 +52,7 @@ namespace SPOrganizer.Common.Model
 
         public string exportMethod(int selectedNodeDepth, Guid selectednodeId, string selectedValuepath, string selectedNodeText)
         {
+            zippath = string.Empty;
             nodeDepth = selectedNodeDepth;
             nodeId = selectednodeId;
             valuePath = selectedValuepath; string exPath = valuePath;
@@ -62,7 +63,7 @@ namespace SPOrganizer.Common.Model
             TermStore termStore = null;
             // The first entry of the split path is read as the term store id. If no store matches,
             // termStore stays null. Each depth branch below then fails inside its own try, logs
-            // the error, and zippath keeps its earlier value.
+            // the error, and an empty zippath is returned.
             foreach (TermStore tStore in session.TermStores)
             {
                 try
@@ -221,8 +222,8 @@ namespace SPOrganizer.Common.Model
                     // In this branch the selected node id is a group id.
                     Group group = termStore.GetGroup(selectednodeId);
 
-                    // For a system group nothing is written, zipped or cleaned up, and zippath is
-                    // returned unchanged.
+                    // For a system group nothing is written, zipped or cleaned up, and an empty
+                    // zippath is returned.
                     if (!group.IsSystemGroup)
                     {
 
