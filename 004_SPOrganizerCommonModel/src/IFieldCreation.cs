@@ -282,8 +282,8 @@ namespace SPOrganizer.Common.Model
                 SPList lst = SPContext.Current.Web.Lists.OfType<SPList>()
                                      .FirstOrDefault(l => object.Equals(l.ID, ListGuid));
 
-                // The address is the site URL followed by the list's DefaultViewUrl.
-                LstUrl = (System.Convert.ToString((Microsoft.SharePoint.SPContext.Current.Site.Url)) + lst.DefaultViewUrl);
+                // The address is the list's DefaultViewUrl made absolute on the site's host.
+                LstUrl = Microsoft.SharePoint.SPContext.Current.Site.MakeFullUrl(lst.DefaultViewUrl);
             }
             catch (Exception ex)
             {

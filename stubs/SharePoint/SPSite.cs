@@ -53,6 +53,7 @@ namespace Microsoft.SharePoint
         public Guid ID { get { return C.id; } }
         public string Url { get { return C.url; } }
         public string ServerRelativeUrl { get { var p = new Uri(C.url).AbsolutePath; return p == "" ? "/" : p; } }
+        public string MakeFullUrl(string strUrl) { return new Uri(new Uri(C.url), strUrl).ToString(); }
         public string HostName { get { return new Uri(C.url).Host; } }
         public int Port { get { return new Uri(C.url).Port; } }
         public SPWeb RootWeb { get { return C.rootWeb; } }
