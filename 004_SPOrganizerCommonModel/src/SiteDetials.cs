@@ -31,6 +31,8 @@ namespace SPOrganizer.Common.Model
             {
                 foreach (SPWeb _web in _webCollection)
                 {
+                  try
+                  {
                     WebDetial _oWebDetial = new WebDetial();
                     _oWebDetial.FileSize = OrganizerUtility.GetWebSize(_web);
                     _oWebDetial.ParentWebTitle = _web.ParentWeb.Title;
@@ -44,6 +46,11 @@ namespace SPOrganizer.Common.Model
                     _oWebDetial.WebTitle = _web.Title;
                     _oWebDetial.RelativeUrl = _web.ServerRelativeUrl;
                     _webDetialCollection.Add(_oWebDetial);
+                  }
+                  finally
+                  {
+                    _web.Dispose();
+                  }
                 }
             }
             catch (Exception ex)
