@@ -191,11 +191,12 @@ namespace SPOrganizer.Common.Model
                                         // for each item of this loop. Only the value it returns is
                                         // assigned here.
                                         item[field.Id] = ConvertValueToFieldType(field, FieldValue);
-                                        // Invalid (managed terms), ModStat and Computed columns
+                                        // Invalid (managed terms) columns other than Business
+                                        // Data, ModStat and Computed columns
                                         // are written by their own helpers, so the item is not
                                         // saved here. The success audit entries below are still
                                         // written for them.
-                                        if (field.Type != SPFieldType.Invalid && field.Type != SPFieldType.ModStat && field.Type != SPFieldType.Computed)
+                                        if ((field.Type != SPFieldType.Invalid || field.TypeAsString == "BusinessData") && field.Type != SPFieldType.ModStat && field.Type != SPFieldType.Computed)
                                         {
                                             if (HasCreateNewVersion)
                                             {
@@ -569,7 +570,7 @@ namespace SPOrganizer.Common.Model
             }
             finally
             {
-                if (ParentWeb != null)
+                if (ParentWeb != null && ParentWeb != SPContext.Current.Web)
                     ParentWeb.Dispose();
             }
         }
@@ -605,10 +606,11 @@ namespace SPOrganizer.Common.Model
         {
             
 
+            SPWeb ParentWeb = null;
             try
             {
                 SPSite site = Microsoft.SharePoint.SPContext.Current.Site;
-                SPWeb ParentWeb = site.OpenWeb();
+                ParentWeb = site.OpenWeb();
                 ParentWeb.AllowUnsafeUpdates = true;
                 SPList list = ParentWeb.Lists[ListGuid];
                 TaxonomyField taxField = (TaxonomyField)list.Fields[FieldDispalyName];
@@ -700,6 +702,11 @@ namespace SPOrganizer.Common.Model
                     SPUtility.TransferToErrorPage(ex.Message);
                     LoggingService.LogError(LoggingCategory.Configuration, ex.Message);
             }
+            finally
+            {
+                if (ParentWeb != null)
+                    ParentWeb.Dispose();
+            }
         }
 
         /// <summary>
@@ -710,10 +717,11 @@ namespace SPOrganizer.Common.Model
         {
             
 
+            SPWeb ParentWeb = null;
             try
             {
                 SPSite site = Microsoft.SharePoint.SPContext.Current.Site;
-                SPWeb ParentWeb = site.OpenWeb();
+                ParentWeb = site.OpenWeb();
                 ParentWeb.AllowUnsafeUpdates = true;
                 SPList list = ParentWeb.Lists[ListGuid];
                 SPField field = list.Fields[FieldDispalyName];
@@ -812,6 +820,11 @@ namespace SPOrganizer.Common.Model
                     SPUtility.TransferToErrorPage(ex.Message);
                     LoggingService.LogError(LoggingCategory.Configuration, ex.Message);
             }
+            finally
+            {
+                if (ParentWeb != null)
+                    ParentWeb.Dispose();
+            }
         }
 
         #endregion
@@ -852,6 +865,7 @@ namespace SPOrganizer.Common.Model
             else
                 SelectedChoice = null;
             field.RelatedField = SelectedChoice;
+            ParentWeb.Dispose();
             return SelectedChoice;
         }
         #endregion
@@ -895,6 +909,7 @@ namespace SPOrganizer.Common.Model
                 if (choices.Contains(FieldValue))
                     values.Add(FieldValue);
             }
+            ParentWeb.Dispose();
             return values;
         }
         #endregion
@@ -1055,6 +1070,7 @@ namespace SPOrganizer.Common.Model
                     proxy.AddAuditDetailsEntry(FieldDispalyName, old, FieldValue, DateTime.UtcNow, ex.Message, OrganizerConstants.SEVERITY_CRITICAL);
                 }
             }
+            ParentWeb.Dispose();
         }
         #endregion
 
