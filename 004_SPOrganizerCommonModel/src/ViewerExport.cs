@@ -185,7 +185,7 @@ namespace SPOrganizer.Common.Model
             {
                 Id = spreadsheetdocument.WorkbookPart.GetIdOfPart(worksheetPart),
                 SheetId = 1,
-                Name = ctypes[0]
+                Name = ToSheetName(ctypes[0])
             };
 
             //Append Sheet In Sheets.         
@@ -204,7 +204,7 @@ namespace SPOrganizer.Common.Model
             #region Additional Sheets
             spreadsheetdocument.Close();
             // Adds one sheet for each remaining content type, in list order, so sheet n is named
-            // ctypes[n].
+            // after ctypes[n].
             for (int Count = 1; Count < ctypes.Count; Count++)
             {
                 InsertWorksheet(this.FilePath, Count);
@@ -241,8 +241,8 @@ namespace SPOrganizer.Common.Model
                         sheets.Elements<Sheet>().Select(s => s.SheetId.Value).Max() + 1;
                 }
 
-                // Sheet names come straight from the content type names, in the order of ctypes.
-                string sheetName = ctypes[count];
+                // Sheet names are built from the content type names, in the order of ctypes.
+                string sheetName = ToSheetName(ctypes[count]);
                 Sheet sheet = new Sheet()
                 {
                     Id = relationshipId,
@@ -253,6 +253,16 @@ namespace SPOrganizer.Common.Model
                 sheets.Append(sheet);
                 document.WorkbookPart.Workbook.Save();
             }
+        }
+
+        /// <summary>
+        /// Makes a content type name usable as a sheet name.
+        /// </summary>
+        private static string ToSheetName(string name)
+        {
+            string sheetName = Regex.Replace(name, @"[:\\/?*\[\]]", "_");
+            sheetName = sheetName.Length > 31 ? sheetName.Substring(0, 31) : sheetName;
+            return sheetName.Trim('\'');
         }
 
         /// <summary>
@@ -494,7 +504,7 @@ namespace SPOrganizer.Common.Model
 
                     xlWriter.WriteElement(new Cell()
                     {
-                        CellValue = new CellValue(currentContentType.Parent.Name),
+                        CellValue = new CellValue(currentContentType.Group),
                         DataType = CellValues.String,
                         CellReference = ColumnNameFromIndex(columnReferenceIndex) + rowReferenceIndex
                     });
@@ -565,10 +575,17 @@ namespace SPOrganizer.Common.Model
                             // cost grows with usages times webs.
                             foreach (SPWeb web in Site.AllWebs)
                             {
-                                if (web.ServerRelativeUrl == SPCT.Url)
+                                try
                                 {
-                                    SPContentType ct = web.ContentTypes[SPCT.Id];
-                                    webContentTypeCollection.Add(ct.Name);
+                                    if (web.ServerRelativeUrl == SPCT.Url)
+                                    {
+                                        SPContentType ct = web.ContentTypes[SPCT.Id];
+                                        webContentTypeCollection.Add(ct.Name);
+                                    }
+                                }
+                                finally
+                                {
+                                    web.Dispose();
                                 }
                             }
                         }
@@ -609,7 +626,7 @@ namespace SPOrganizer.Common.Model
 
                             xlWriter.WriteElement(new Cell()
                             {
-                                CellValue = new CellValue(currentContentType.Parent.Name),
+                                CellValue = new CellValue(currentContentType.Group),
                                 DataType = CellValues.String,
                                 CellReference = ColumnNameFromIndex(columnReferenceIndex) + rowReferenceIndex
                             });
@@ -720,7 +737,7 @@ namespace SPOrganizer.Common.Model
 
                             xlWriter.WriteElement(new Cell()
                             {
-                                CellValue = new CellValue(currentContentType.Parent.Name),
+                                CellValue = new CellValue(currentContentType.Group),
                                 DataType = CellValues.String,
                                 CellReference = ColumnNameFromIndex(columnReferenceIndex) + rowReferenceIndex
                             });
@@ -805,7 +822,7 @@ namespace SPOrganizer.Common.Model
             }
             catch (Exception ex)
             {
-
+                throw;
             }
 
         } // End Function

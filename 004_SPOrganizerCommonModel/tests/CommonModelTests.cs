@@ -281,10 +281,10 @@ namespace SPOrganizer.Common.Model.Tests
             export.CtypesList(new List<string> { "Document", "Task" });
             var document = Sheet(export.FilePath, "Document");
             Assert.Equal("ContentType Title", document[0][0]);
-            // name, description, parent, parent web, read-only, version, template; then the web and list usages
-            Assert.Equal(new[] { "Document", "", "Item", "Stand-in Portal", "False", "0", "template.dotx" }, document[1].Take(7));
+            // name, description, group, parent web, read-only, version, template; then the web and list usages
+            Assert.Equal(new[] { "Document", "", "List Content Types", "Stand-in Portal", "False", "0", "template.dotx" }, document[1].Take(7));
             Assert.Contains(document.Skip(1), r => r[8] == "/Shared Documents");
-            Assert.Equal(new[] { "Task", "Item" }, Sheet(export.FilePath, "Task")[1].Where((c, i) => i == 0 || i == 2));
+            Assert.Equal(new[] { "Task", "List Content Types" }, Sheet(export.FilePath, "Task")[1].Where((c, i) => i == 0 || i == 2));
             File.Delete(export.FilePath);
         }
 
