@@ -396,9 +396,8 @@ namespace SPOrganizer.Common.Model
                         }
                         if (newField != null)
                         {
-                            // A null DefaultValue throws here, after the field already exists,
-                            // leaving it without these settings.
-                            newField.DefaultValue = DefaultValue.ToString();
+                            // A null DefaultValue leaves the field without a default value.
+                            newField.DefaultValue = DefaultValue != null ? DefaultValue.ToString() : null;
                             // The column is indexed whenever uniqueness is enforced, because
                             // SharePoint requires an index before it accepts EnforceUniqueValues.
                             newField.Indexed = IsEnforceUnique;
@@ -449,7 +448,7 @@ namespace SPOrganizer.Common.Model
                     }
                     if (newField != null)
                     {
-                        newField.DefaultValue = DefaultValue.ToString();
+                        newField.DefaultValue = DefaultValue != null ? DefaultValue.ToString() : null;
                         newField.Indexed = IsEnforceUnique;
                         newField.EnforceUniqueValues = IsEnforceUnique;
                         newField.Description = Description;
@@ -603,13 +602,13 @@ namespace SPOrganizer.Common.Model
             {
                 SPWeb web = SPContext.Current.Web;
                 DateTime dt = DateTime.Now;
-                // DateTime.Parse uses the current culture and throws on null or unparseable input;
-                // the DateTime.Now value assigned just before is always overwritten.
-                dt = DateTime.Parse(DefaultValue.ToString());
+                // DateTime.Parse uses the current culture and throws on unparseable input;
+                // when no default is given, no default date is set.
+                if (DefaultValue != null)
+                    dt = DateTime.Parse(DefaultValue.ToString());
                 fieldDate.DisplayFormat = IsDateOnly ? SPDateTimeFieldFormatType.DateOnly : SPDateTimeFieldFormatType.DateTime;
-                // "hh" is the 12-hour clock with no AM/PM marker, so 14:30 is written as
-                // "02:30:00".
-                fieldDate.DefaultValue = dt.ToString("yyyy-MM-dd hh:mm:ss");
+                // "HH" is the 24-hour clock, so 14:30 is written as "14:30:00".
+                fieldDate.DefaultValue = DefaultValue != null ? dt.ToString("yyyy-MM-dd HH:mm:ss") : null;
             }
             return fieldDate;
         }
