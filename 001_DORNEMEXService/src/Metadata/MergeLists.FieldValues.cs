@@ -30,7 +30,6 @@ namespace DORNEMEX.Service.Metadata
                     #region "local Variables"
                     object obj = fieldValue;//returnObj
                     DateTime dateTime;
-                    TimeSpan ts;
                     int no;
                     string numvalue;
                     double numbervalue;
@@ -51,7 +50,6 @@ namespace DORNEMEX.Service.Metadata
                             {
                                 // The parsed local time is written as it is, since the list item
                                 // converts local time to UTC itself.
-                                ts = DateTime.Now - DateTime.UtcNow;
                                 obj = dateTime;
                             }
                             break;
