@@ -184,7 +184,7 @@ namespace DORNEMEX.Service.DataContext
                 Id=1,
                 Deletedby = user,
                 Deleteddate=DateTime.UtcNow,
-                FileSize = Convert.ToInt64(14),
+                FileSize = 14,
                 WebId = cleanupList.WebId,
                 SitecollectionId = cleanupList.SiteId,
                 ListId = cleanupList.ListId,

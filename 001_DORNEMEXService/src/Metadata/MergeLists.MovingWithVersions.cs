@@ -84,7 +84,7 @@ namespace DORNEMEX.Service.Metadata
                                 // The flag is true exactly when the label ends in ".0" (for
                                 // example "2.0" is true and "2.1" is false). It decides whether
                                 // the moderation block below runs for this pass.
-                                isMinorversion = (versions.VersionLabel.EndsWith(".0") ? true : false);
+                                isMinorversion = versions.VersionLabel.EndsWith(".0");
                                 stream = versions.OpenBinaryStream();
                             }
                             else
@@ -95,7 +95,7 @@ namespace DORNEMEX.Service.Metadata
                                 checkinnote = srcfile.CheckInComment;
                                 // For the live file the same flag is true when MinorVersion is 0,
                                 // for example for version 3.0.
-                                isMinorversion = (srcfile.MinorVersion == 0 ? true : false);
+                                isMinorversion = srcfile.MinorVersion == 0;
                                 stream = srcfile.OpenBinaryStream();
                             }
                             SPList destlist = Web.Lists[destlistId];
