@@ -155,6 +155,16 @@ namespace DORNEMEX.Service.Tests
             Assert.Equal(new[] { "Sales" }, farm.Proxy.GetDeletedItemsLogEntries(site.ID).Where(e => e.ListId == list.ID).Select(e => e.ItemTitle));
             Assert.DoesNotContain(site.RecycleBin.Cast<SPRecycleBinItem>(), r => r.Title == "Sales");
             Assert.Contains(File.ReadAllLines(farm.TraceLog), l => l.EndsWith("\tVerbose\tThe listitem Sales from the list Departments is deleted."));
+
+            // An item that is not there fails alone: the item after it in the batch is still removed.
+            foreach (bool delete in new[] { false, true })
+            {
+                SPListItem spare = list.Items.Add(); spare["Title"] = "Spare"; spare.Update();
+                farm.Proxy.DeleteListItems(new ListItemsCleanupDetails { IsDelete = delete, ItemsToRemove = new List<ListItemRemoval> {
+                    new ListItemRemoval { SiteId = site.ID, WedId = site.RootWeb.ID, ListId = list.ID, ItemId = 9999 },
+                    new ListItemRemoval { SiteId = site.ID, WedId = site.RootWeb.ID, ListId = list.ID, ItemId = spare.ID } } }, "STANDIN\\alice");
+                Assert.DoesNotContain(list.Items.Cast<SPListItem>(), i => i.Title == "Spare");
+            }
         }
 
         [Fact]

@@ -287,8 +287,9 @@ namespace SPOrganizer.Tests
             SPList tasks = Team.Lists["Tasks"];
             SPListItem task = tasks.Items.Cast<SPListItem>().First();
             // The page hands the caller's login (a claims login) to the service, which names the users with its issuer.
-            Farm.Open<ImportMetadataPage>("/team" + Layouts + "ImportMetadata.aspx").Import(Sheet.Xlsx(new[] { "URL", "Assigned To", "Department", "Due Date" },
-                new[] { "/team/" + task.Url, "STANDIN\\alice", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "Nowhere", "" }));
+            // "Reviewer" is no column of Tasks: its cell is left out, not written into the column before it.
+            Farm.Open<ImportMetadataPage>("/team" + Layouts + "ImportMetadata.aspx").Import(Sheet.Xlsx(new[] { "URL", "Assigned To", "Reviewer", "Department", "Due Date" },
+                new[] { "/team/" + task.Url, "STANDIN\\alice", "STANDIN\\bob", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "", "Nowhere", "" }));
             task = tasks.GetItemById(task.ID);
             Assert.Equal("i:0#.w|STANDIN\\alice", new SPFieldUserValueCollection(Team, Convert.ToString(task["AssignedTo"]))[0].User.LoginName);
             Assert.Equal(new DateTime(2025, 3, 4), Convert.ToDateTime(task["DueDate"]).Date);

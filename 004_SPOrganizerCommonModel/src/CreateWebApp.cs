@@ -64,11 +64,11 @@ namespace SPOrganizer.Common.Model
             catch (Exception ex)
             {
                 LoggingService.LogError(Resources.DORNEMEX_GroupName, ex.Message);
-                // Failures are logged and recorded in three audit entries, and the method still
-                // goes on to read TargetSite.ID, which is null if Sites.Add did not succeed.
+                // Failures are logged and recorded in three audit entries, then passed on to the
+                // caller.
                 _serviceProxy.AddActionEntry(Resources.DORNEMEX_WebApp_GroupCreation, ""
                         , userName, DateTime.UtcNow
-                        , ex.Message, Resources.DORNEMEX_Success);
+                        , ex.Message, Constants.ERROR);
 
                 _serviceProxy.AddAuditObjectEntry(sitecollTitle
                                    , SPContext.Current.Site.WebApplication.DisplayName
@@ -76,7 +76,8 @@ namespace SPOrganizer.Common.Model
 
 
                 _serviceProxy.AddAuditDetailsEntry(Resources.DORNEMEX_WebApp_GroupCreation, "", sitecollTitle, DateTime.UtcNow
-                                                   , ex.Message, Resources.DORNEMEX_Success);
+                                                   , ex.Message, Constants.ERROR);
+                throw;
             }
             return TargetSite.ID;
 
@@ -134,7 +135,7 @@ namespace SPOrganizer.Common.Model
                 LoggingService.LogError(Resources.DORNEMEX_GroupName, ex.Message);
                 _serviceProxy.AddActionEntry(Resources.DORNEMEX_Site_GroupCreation, ""
                         , SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow
-                        , ex.Message, Resources.DORNEMEX_Success);
+                        , ex.Message, Constants.ERROR);
 
                 _serviceProxy.AddAuditObjectEntry(sitecolltitle
                                    , SPContext.Current.Site.WebApplication.DisplayName
@@ -142,7 +143,8 @@ namespace SPOrganizer.Common.Model
 
 
                 _serviceProxy.AddAuditDetailsEntry(Resources.DORNEMEX_Site_GroupCreation, "", sitecolltitle, DateTime.UtcNow
-                                                   , ex.Message, Resources.DORNEMEX_Success);
+                                                   , ex.Message, Constants.ERROR);
+                throw;
             }
             return tsite.ID;
         }
@@ -191,7 +193,7 @@ namespace SPOrganizer.Common.Model
                 LoggingService.LogError(Resources.DORNEMEX_GroupName, ex.Message);
                 _serviceProxy.AddActionEntry(Resources.DORNEMEX_CDB_GroupCreation, ""
                                              , SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow
-                                          , ex.Message, Resources.DORNEMEX_Success);
+                                          , ex.Message, Constants.ERROR);
 
                 _serviceProxy.AddAuditObjectEntry(sitecolltitle
                                    , SPContext.Current.Site.WebApplication.DisplayName
@@ -199,7 +201,8 @@ namespace SPOrganizer.Common.Model
 
 
                 _serviceProxy.AddAuditDetailsEntry(Resources.DORNEMEX_CDB_GroupCreation, "", sitecolltitle, DateTime.UtcNow
-                                                   , ex.Message, Resources.DORNEMEX_Success);
+                                                   , ex.Message, Constants.ERROR);
+                throw;
             }
             return tsite.ID;
         }

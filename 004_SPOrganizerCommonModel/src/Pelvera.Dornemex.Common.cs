@@ -67,7 +67,8 @@ namespace SPOrganizer.Common.Model
        public static long GetListSize(SPList lst)
         {
             long value = 0;
-            using (SPSite site = SPContext.Current.Site)
+            // The context's site belongs to the request, so it is not disposed here.
+            SPSite site = SPContext.Current.Site;
             {
                 if (SPBaseType.DocumentLibrary == lst.BaseType)
                 {
@@ -223,6 +224,7 @@ namespace SPOrganizer.Common.Model
                    webIdlist = string.Format("{0}'{1}', ", webIdlist, subweb.ID.ToString());
                    webIdlist.Trim();
                    webIdlist = GetListOfWebIDs(subweb, webIdlist);
+                   subweb.Dispose();
                }
            }
            return webIdlist.Trim();
@@ -415,7 +417,8 @@ namespace SPOrganizer.Common.Model
     {
         public List<FieldDetail> GetAllFields()
         {
-            using (SPWeb web = SPContext.Current.Web)
+            // The context's web belongs to the request, so it is not disposed here.
+            SPWeb web = SPContext.Current.Web;
             {
 
 

@@ -341,6 +341,9 @@ namespace SPOrganizer.Common.Model.Tests
             SPSite site = new SPSite(create.SiteColl("archive", source, app.Id, app.ContentDatabases[0].Id, "STANDIN\\carol"));
             Assert.Equal(app.Url + "sites/archive", site.Url);
             Assert.Equal("i:0#.w|STANDIN\\carol", site.Owner.LoginName);
+            // A site collection that is there already: its cause reaches the caller, audited as an error.
+            Assert.IsType<SPException>(Record.Exception(() => create.SiteColl("archive", source, app.Id, app.ContentDatabases[0].Id, "STANDIN\\carol")));
+            Assert.Contains(DORNEMEXServiceClient.GetProxy().GetActivityLogEntries("All Actions", null), e => e.ActionName == "Site Collection Creation" && e.Status == "Error");
 
             int databases = app.ContentDatabases.Count;
             site = new SPSite(create.CDatabase(source, "records", app.Id));

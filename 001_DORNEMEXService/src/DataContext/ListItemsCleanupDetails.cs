@@ -174,8 +174,8 @@ namespace DORNEMEX.Service.DataContext
         {
             SPSite site = null;
             SPWeb web = null;
-            SPList list;
-            SPListItem listitem;
+            SPList list = null;
+            SPListItem listitem = null;
             string remarks;
             ItemCleanUp removingItemDetails =new ItemCleanUp();
 
@@ -201,14 +201,9 @@ namespace DORNEMEX.Service.DataContext
             }
             catch (Exception ex)
             {
-                // The catch reopens the site, web, list and item to build the remark; if the
-                // failure came from these same lookups, they throw again and the exception leaves
-                // the method.
-                site = new SPSite(_itemDetails.SiteId);
-                web = site.OpenWeb(_itemDetails.WedId);
-                list = web.Lists.GetList(_itemDetails.ListId, false);
-                listitem = list.GetItemById(_itemDetails.ItemId);
-                remarks = "The listitem " + listitem.Title + " from the list " + list.Title + " is not deleted due to " + ex.Message;
+                // Builds the remark from the titles found, or from the requested ids where the
+                // lookups themselves caused the failure.
+                remarks = "The listitem " + (listitem != null ? listitem.Title : _itemDetails.ItemId.ToString()) + " from the list " + (list != null ? list.Title : _itemDetails.ListId.ToString()) + " is not deleted due to " + ex.Message;
                 // On failure the result keeps only Remarks and Status; the item fields from
                 // GetRemovingItemDetail are not filled in.
                 removingItemDetails.Remarks = remarks;
@@ -217,7 +212,7 @@ namespace DORNEMEX.Service.DataContext
             }
             finally
             {
-                // Disposes whichever objects were opened last, either in the try or in the catch.
+                // Disposes the objects the try opened.
                 if (web != null)
                 {
                     web.Dispose();
@@ -241,8 +236,8 @@ namespace DORNEMEX.Service.DataContext
         {
             SPSite site = null;
             SPWeb web = null;
-            SPList list;
-            SPListItem listitem;
+            SPList list = null;
+            SPListItem listitem = null;
             string remarks;
             ItemCleanUp removingItemDetails = new ItemCleanUp();
 
@@ -266,11 +261,7 @@ namespace DORNEMEX.Service.DataContext
             }
             catch (Exception ex)
             {
-                site = new SPSite(_itemDetails.SiteId);
-                web = site.OpenWeb(_itemDetails.WedId);
-                list = web.Lists.GetList(_itemDetails.ListId, false);
-                listitem = list.GetItemById(_itemDetails.ItemId);
-                remarks = "The listitem " + listitem.Title + " from the list " + list.Title + " is not deleted due to " + ex.Message;
+                remarks = "The listitem " + (listitem != null ? listitem.Title : _itemDetails.ItemId.ToString()) + " from the list " + (list != null ? list.Title : _itemDetails.ListId.ToString()) + " is not deleted due to " + ex.Message;
                 removingItemDetails.Remarks = remarks;
                 removingItemDetails.Status = "Error";
                 LoggingService.LogError("SPIOService", ex.Message);

@@ -107,6 +107,7 @@ namespace DORNEMEX.Service.Metadata
                     }
                     //Set Id for source and destination id's
                     srcListId = srcList.ID;
+                    listsInMerge.Add(srcList.ID);
                     destlistId = destList.ID;
 
                     // iterCount counts calls on this instance. Only the first call records the
@@ -191,8 +192,9 @@ namespace DORNEMEX.Service.Metadata
                                             // list, with the same query, versioning and permission
                                             // options, and it overwrites the shared fields set
                                             // earlier in this call. A lookup that points at its own
-                                            // list is not merged again, since that merge is running.
-                                            if (targetList.ID != srcList.ID)
+                                            // list, or at a list whose merge is running or done, is
+                                            // not merged again.
+                                            if (!listsInMerge.Contains(targetList.ID))
                                             {
                                                 MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                             }
@@ -955,7 +957,7 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            if (targetList.ID != srcList.ID)
+                                            if (!listsInMerge.Contains(targetList.ID))
                                             {
                                                 MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                             }
@@ -1523,7 +1525,7 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            if (targetList.ID != srcList.ID)
+                                            if (!listsInMerge.Contains(targetList.ID))
                                             {
                                                 MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                             }
@@ -2058,7 +2060,7 @@ namespace DORNEMEX.Service.Metadata
                                             List<string> listNames = new List<string>();
                                             listNames.Add(targetList.Title);
 
-                                            if (targetList.ID != srcList.ID)
+                                            if (!listsInMerge.Contains(targetList.ID))
                                             {
                                                 MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                             }
@@ -2566,7 +2568,7 @@ namespace DORNEMEX.Service.Metadata
                                         List<string> listNames = new List<string>();
                                         listNames.Add(targetList.Title);
 
-                                        if (targetList.ID != srcList.ID)
+                                        if (!listsInMerge.Contains(targetList.ID))
                                         {
                                             MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                         }
@@ -2981,7 +2983,7 @@ namespace DORNEMEX.Service.Metadata
                                         List<string> listNames = new List<string>();
                                         listNames.Add(targetList.Title);
 
-                                        if (targetList.ID != srcList.ID)
+                                        if (!listsInMerge.Contains(targetList.ID))
                                         {
                                             MergingLists(srcsiteid, destsiteid, srcwebid, destwebid, currentUser, targetList.Title, targetList.Title, versioningIndex, permissionsMigrate, viewsMigrate, queryValues);
                                         }

@@ -9,6 +9,8 @@ namespace DORNEMEX.Service.Metadata
     public partial class CopyListContent
     {
         public string Definition;
+        // Source lists this run has begun to merge; a lookup to one of them is not merged again.
+        private readonly List<Guid> listsInMerge = new List<Guid>();
 
         /// <summary>
         /// Guid properties left unset hold Guid.Empty, so an id that was never assigned can only be

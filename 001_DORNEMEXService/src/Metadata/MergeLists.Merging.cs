@@ -50,6 +50,7 @@ namespace DORNEMEX.Service.Metadata
                         SPList srcList = srcWeb.Lists[srclstNames[srccounter]];
                         SPList destList = destWeb.Lists[destlstName];
                         srcListId = srcList.ID;
+                        listsInMerge.Add(srcList.ID);
                         destlistId = destList.ID;
                         // iterCount is an instance field. It survives the recursive calls made for
                         // lookup lists, so only the first call ever creates destlstwebid.
@@ -200,9 +201,9 @@ namespace DORNEMEX.Service.Metadata
                                                     // has rows to point at. The call overwrites the
                                                     // instance fields set above, such as srcListId,
                                                     // filterQuery and the mapping lists.
-                                                    // A lookup that points at its own list is not merged again, since
-                                                    // that merge is running.
-                                                    if (targetList.ID != srcList.ID)
+                                                    // A lookup that points at its own list, or at a list whose
+                                                    // merge is running or done, is not merged again.
+                                                    if (!listsInMerge.Contains(targetList.ID))
                                                     {
                                                         MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                             mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
@@ -1041,7 +1042,7 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    if (targetList.ID != srcList.ID)
+                                                    if (!listsInMerge.Contains(targetList.ID))
                                                     {
                                                         MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                             mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
@@ -1572,7 +1573,7 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    if (targetList.ID != srcList.ID)
+                                                    if (!listsInMerge.Contains(targetList.ID))
                                                     {
                                                         MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                             mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
@@ -2083,7 +2084,7 @@ namespace DORNEMEX.Service.Metadata
                                                 SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                 List<string> srclistnames = new List<string>();
                                                 srclistnames.Add(targetList.Title);
-                                                if (targetList.ID != srcList.ID)
+                                                if (!listsInMerge.Contains(targetList.ID))
                                                 {
                                                     MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                         mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
@@ -2409,7 +2410,7 @@ namespace DORNEMEX.Service.Metadata
                                                 SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                 List<string> srclistnames = new List<string>();
                                                 srclistnames.Add(targetList.Title);
-                                                if (targetList.ID != srcList.ID)
+                                                if (!listsInMerge.Contains(targetList.ID))
                                                 {
                                                     MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                         mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);
@@ -2772,7 +2773,7 @@ namespace DORNEMEX.Service.Metadata
                                                     SPField keyField1 = srcLookupList.Fields.GetField(spFieldLkp.LookupField);
                                                     List<string> srclistnames = new List<string>();
                                                     srclistnames.Add(targetList.Title);
-                                                    if (targetList.ID != srcList.ID)
+                                                    if (!listsInMerge.Contains(targetList.ID))
                                                     {
                                                         MergingLists(siteId, srcsiteids, destwebId, srcWebids, currentUser, targetList.Title, srclistnames, queryGen,
                                                             mappingEnable, fullSrcColumns, destmappingColumn, versioningIndex, lookuplistCreation, refColumn);

@@ -13,6 +13,8 @@ namespace DORNEMEX.Service.Metadata
     public partial class MergeLists
     {
         public string Definition;
+        // Source lists this run has begun to merge; a lookup to one of them is not merged again.
+        private readonly List<Guid> listsInMerge = new List<Guid>();
 
         #region Properties
         /// <summary>

@@ -136,7 +136,9 @@ namespace DORNEMEX.Service.Metadata
 
                             // Inside this loop, item is the matched field title, not the
                             // SPListItem field tested further down. If several fields share the
-                            // title, the last one wins.
+                            // title, the last one wins; a header the list does not have leaves
+                            // the name null and its cell is skipped.
+                            FieldDispalyName = null;
                             foreach (var item in deepFilterFields)
                             {
                                 FieldDispalyName = list.Fields[item].ToString();
@@ -145,7 +147,7 @@ namespace DORNEMEX.Service.Metadata
                             // Empty cells are skipped, so an empty cell never clears a column. A
                             // cell that is not a string, such as DBNull, fails the cast above, and
                             // the catch below then skips the rest of that row.
-                            if (FieldValue != string.Empty)
+                            if (FieldValue != string.Empty && FieldDispalyName != null)
                             {
                                 if (item == null)
                                     MetadataUpdate();

@@ -558,7 +558,8 @@ namespace SPOrganizer.Layouts.sporganizer
                 allQbc.Add(qb);
             }
 
-            using (var spsite = SPContext.Current.Site)
+            // The context's site belongs to the request, so it is not disposed here.
+            var spsite = SPContext.Current.Site;
             {
                 // The list at index 1 of the current root web is passed to the query generator
                 // together with the collected rows.

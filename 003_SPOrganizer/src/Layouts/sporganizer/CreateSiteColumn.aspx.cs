@@ -697,10 +697,11 @@ namespace SPOrganizer.Layouts.sporganizer
                     catch (Exception ex)
                     {
                         LoggingService.LogError(Resources.CmdCreateclick, ex.Message);
+                        throw;
                     }
                 }
-                // The audit and AddNewColumn calls below run even when CreateSiteColumn threw,
-                // because the inner catches log the error and fall through.
+                // A failed CreateSiteColumn goes on to the outer catch, so the audit and
+                // AddNewColumn calls below run only for a created column (or after a timeout).
                 var siosvcproxy = DORNEMEXServiceClient.GetProxy();
                 //Added for Audit Trail
                 System.IO.StringWriter writer = new StringWriter();
@@ -756,6 +757,10 @@ namespace SPOrganizer.Layouts.sporganizer
                     RedirectToSite();
                     return;
                 }
+            }
+            catch (ThreadAbortException)
+            {
+                throw;
             }
             catch (Exception fieldexception)
             {

@@ -469,7 +469,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 }
                 if (txtExact.Text.Trim() != "")
                 {
-                    filterStringForAllWords += string.Format(" AND (\"{0}\"))", txtExact.Text.Trim());
+                    filterStringForAllWords += string.Format(" AND (\"{0}\")", txtExact.Text.Trim());
                 }
                 if (txtNoneWords.Text.Trim() != "")
                 {
@@ -606,7 +606,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 }
                 if (txtExact.Text.Trim() != "")
                 {
-                    filterStringForAllWords += string.Format(" AND (\"{0}\"))", txtExact.Text.Trim());
+                    filterStringForAllWords += string.Format(" AND (\"{0}\")", txtExact.Text.Trim());
                 }
                 if (txtNoneWords.Text.Trim() != "")
                 {

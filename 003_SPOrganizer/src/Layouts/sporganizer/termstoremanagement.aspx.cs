@@ -2047,17 +2047,16 @@ namespace SPOrganizer.Layouts.sporganizer
                                                 }
                                             }
                                         }
-                                        // Here the move deletes the source before the success
-                                        // audit. The audit then reads the deleted term's name and
-                                        // term set.
+                                        cs.AddActionEntry(Constants.COPYTERMMETHODNAMESPACE, "", SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow, Constants.SUCCESS, Constants.SUCCESSMSG);
+                                        cs.AddAuditObjectEntry(srcterm.Name, srcterm.TermSet.Name, Constants.AUDITTERMSETOBJECTTYPE, SPContext.Current.Web.Url);
+                                        cs.AddAuditDetailsEntry(Constants.COPYTERMMETHODNAMESPACE, srcterm.TermSet.Name, tterm1.Name, DateTime.UtcNow, Constants.SUCCESS, Constants.SUCCESSMSG);
+                                        // The move deletes the source after the success audit,
+                                        // which reads the term's name and term set.
                                         if (action == OrganizeAction.Move)
                                         {
                                             srcterm.Delete();
                                             taxStore.CommitAll();
                                         }
-                                        cs.AddActionEntry(Constants.COPYTERMMETHODNAMESPACE, "", SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow, Constants.SUCCESS, Constants.SUCCESSMSG);
-                                        cs.AddAuditObjectEntry(srcterm.Name, srcterm.TermSet.Name, Constants.AUDITTERMSETOBJECTTYPE, SPContext.Current.Web.Url);
-                                        cs.AddAuditDetailsEntry(Constants.COPYTERMMETHODNAMESPACE, srcterm.TermSet.Name, tterm1.Name, DateTime.UtcNow, Constants.SUCCESS, Constants.SUCCESSMSG);
                                     }
                                     catch (Exception ex)
                                     {

@@ -10,12 +10,14 @@ namespace SPOrganizer.Common.Helper
 {
     class ZipfileHelper
     {
+        // The folder being zipped; file parts are named by their path below it.
+        private string _FolderPath = "";
 
         #region [ private methods ]
         /// <summary>
-        /// Walks a folder, adding each file under its bare file name, then recurses into
-        /// subfolders. Files with the same name in different folders map to the same part, and the
-        /// later one replaces the earlier one.
+        /// Walks a folder, adding each file under its path relative to the folder being zipped,
+        /// then recurses into subfolders, so files of the same name in different folders stay
+        /// apart.
         /// </summary>
         private void ZipItemsFolders(string itemName, Package objPkg, string strErrorLogFileName)
         {
@@ -28,7 +30,7 @@ namespace SPOrganizer.Common.Helper
                     {
                         foreach (var file in Directory.GetFiles(itemName))
                         {
-                            strPackageSubPath = Path.GetFileName(file);
+                            strPackageSubPath = file.Substring(_FolderPath.Length).TrimStart('\\', '/');
                             ZipItemsFolders(strPackageSubPath, file, objPkg, strErrorLogFileName);
                         }
                     }
@@ -162,7 +164,6 @@ namespace SPOrganizer.Common.Helper
             FileInfo objFileInfo = null;
             char delimeter = ';';
             Package objPkg = null;
-            string _FolderPath = "";
             bool retu = false;
             try
             {
