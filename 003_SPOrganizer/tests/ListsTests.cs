@@ -360,6 +360,18 @@ namespace SPOrganizer.Tests
         }
 
         [Fact]
+        public void MergeListsBringsListsThatLookEachOtherUpOnce()
+        {
+            SPList parts = NewList(Team, "Parts", new[] { "bolt", "1" }), vendors = NewList(Team, "Vendors", new[] { "Acme", "2" });
+            parts.Fields.AddLookup("Vendor", vendors.ID, false); vendors.Fields.AddLookup("Main Part", parts.ID, false);
+            NewList(Root, "Parts"); NewList(Root, "Vendors");
+            Farm.Open<MergeListsPage>(Layouts + "MergeLists.aspx").Merge("", "Parts", "/team", new[] { "Parts" }, new[] { "Title=Title" }, 2, "Title");
+            Assert.Equal(new[] { "bolt" }, Root.Lists["Parts"].Items.Cast<SPListItem>().Select(i => i.Title));
+            Assert.Equal(new[] { "Acme" }, Root.Lists["Vendors"].Items.Cast<SPListItem>().Select(i => i.Title));
+            Assert.True(Root.Lists["Parts"].Fields.ContainsField("Vendor"));
+        }
+
+        [Fact]
         public void FilterRowsBecomeTheCamlWhereOfEachSourceList()
         {
             var page = Farm.Open<MergeListsPage>(Layouts + "MergeLists.aspx");
