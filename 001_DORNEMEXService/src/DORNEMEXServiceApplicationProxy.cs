@@ -286,7 +286,8 @@ namespace DORNEMEX.Service
         /// <summary>
         /// Up to 10 attempts are made. The loop repeats only while tryChannelAgain stays true, and
         /// it is cleared once the call succeeds or whenever the channel was not flagged as cached.
-        /// A failed call on a freshly created channel is therefore not retried.
+        /// A failed call on a freshly created channel is therefore not retried, and the failure of
+        /// the last attempt is thrown to the caller.
         /// </summary>
         internal void RunOnChannel<T>(CodeToRun<T> codeToRun, double operationTimeoutFactor)
         {
@@ -358,8 +359,13 @@ namespace DORNEMEX.Service
                         }
                         catch (Exception ex)
                         {
-                            // Logging Exceptions
+                            // Logging Exceptions. A call with no attempt left is passed on to
+                            // the caller, so a failure is not taken for an empty result.
                             Logging.LoggingService.LogError("SPIOService", ex.Message);
+                            if (!tryChannelAgain || tryChannelCount >= 10)
+                            {
+                                throw;
+                            }
                         }
                         finally
                         {

@@ -202,11 +202,11 @@ namespace DORNEMEX.Service.Tests
         }
 
         [Fact]
-        public void AFailedOperationIsLoggedNotThrownAndTheProxyGoesOn()
+        public void AFailedOperationIsLoggedAndThrownAndTheProxyGoesOn()
         {
             int before = File.ReadAllLines(farm.TraceLog).Length;
             // A request without its lists fails in the service (ListsCleanupDetails: "A null Lists collection throws here").
-            farm.Proxy.DeleteLists(new ListsCleanupDetails { IsDelete = true }, "STANDIN\\alice");
+            Assert.ThrowsAny<System.ServiceModel.FaultException>(() => farm.Proxy.DeleteLists(new ListsCleanupDetails { IsDelete = true }, "STANDIN\\alice"));
             Assert.Contains(File.ReadAllLines(farm.TraceLog).Skip(before), l => l.Contains("DORNEMEXService\tSPIOService\tUnexpected\tObject reference not set"));
             Assert.NotEmpty(farm.Proxy.LicenseDetails());
         }

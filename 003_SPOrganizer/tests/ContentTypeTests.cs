@@ -48,10 +48,10 @@ namespace SPOrganizer.Tests
         public const string Layouts = "/_layouts/15/sporganizer/";
 
         /// <summary>The page of a request (a kept download, or Farm's), with each control field its view fills made empty.</summary>
-        public static T Open<T>(string page, Download download = null) where T : Page, new()
+        public static T Open<T>(string page, Download download = null, string web = "") where T : Page, new()
         {
             if (download != null) HttpContext.Current = new HttpContext(download);
-            T p = download == null ? Farm.Open<T>(Layouts + page) : new T();
+            T p = download == null ? Farm.Open<T>(web + Layouts + page) : new T();
             typeof(Page).GetMethod("SetContext", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(p, new object[] { HttpContext.Current });
             for (Type t = typeof(T); t != typeof(Page); t = t.BaseType)
                 foreach (FieldInfo f in t.GetFields(BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.DeclaredOnly))
@@ -221,6 +221,12 @@ namespace SPOrganizer.Tests
             foreach (string type in types) SiteColumn("Site " + type, type, "Typed Columns");
             Assert.Equal(types.Select(t => t == "Taxonomy" ? "TaxonomyFieldType" : t), types.Select(t => Root.Fields.Cast<SPField>().Single(f => f.Title == "Site " + t).TypeAsString));
             Assert.All(types.Take(7), t => Assert.Equal("Typed Columns", Root.Fields.Cast<SPField>().Single(f => f.Title == "Site " + t).Group));
+            // Left empty, the default (and the number's minimum) gives the column no default.
+            Assert.All(new[] { "Site Number", "Site DateTime" }, t => Assert.True(string.IsNullOrEmpty(Root.Fields[t].DefaultValue)));
+            Root.Webs.Add("bare");  // a web without lists: the page loads, with no lookup columns to offer
+            var bare = Pages.Open<CreateSiteColumn>("CreateSiteColumn.aspx", web: "/bare");
+            Pages.Raise(bare, "Page_Load");
+            Assert.Empty(Get<DropDownList>(bare, "drplookupcolumn").Items);
 
             var page = Pages.Open<CreateSiteColumn>("CreateSiteColumn.aspx");
             Get<TextBox>(page, "txtColumnName").Text = "Site Text";
@@ -337,6 +343,7 @@ namespace SPOrganizer.Tests
                 Pages.Raise(page, "btnCreate_Click");
             }
             Assert.All(made, t => Assert.Equal(t.Value, target.Fields.GetField("New " + t.Key).TypeAsString));
+            Assert.All(new[] { "New Number", "New DateTime" }, t => Assert.True(string.IsNullOrEmpty(target.Fields.GetField(t).DefaultValue)));
             Assert.Equal("Supplier", ((SPBusinessDataField)target.Fields.GetField("New BusinessData")).EntityName);
             Assert.Equal(SPChoiceFormatType.RadioButtons, ((SPFieldChoice)target.Fields.GetField("New Choice")).EditFormat);
             Assert.Contains(target.Fields.GetField("New Text").InternalName, target.DefaultView.ViewFields.Cast<string>());
@@ -346,7 +353,7 @@ namespace SPOrganizer.Tests
         /// <summary>The inputs of each type, as both column pages name them.</summary>
         static void Fill(Page page)
         {
-            Get<TextBox>(page, "txtMultilinelimit").Text = "6";
+            Get<TextBox>(page, "txtMultilinelimit").Text = "";  // emptied: the box's default of 6 lines stands
             Get<HiddenField>(page, "hidChoiceFieldChoices").Value = "Red\r\nGreen";
             Set(page, "rdblistchodisplaytype", "RadioButtons");
             Set(page, "drpdownDecimal", "Auto");

@@ -267,15 +267,20 @@ namespace SPOrganizer.Tests
         {
             SPList projects = Root.Lists["Projects"];
             SPListItem first = projects.Items.Cast<SPListItem>().First(), second = projects.Items.Cast<SPListItem>().Skip(1).First();
-            object budget = second["Budget"];
+            SPListItem third = projects.Items.Cast<SPListItem>().Skip(2).First();
+            object budget = second["Budget"], thirdBudget = third["Budget"];
+            var range = (SPFieldNumber)projects.Fields["Budget"];
+            range.MaximumValue = 1000000; range.Update();
             Farm.Open<ImportMetadataPage>(Layouts + "ImportMetadata.aspx").Import(Sheet.Xlsx(
                 new[] { "URL", "Status", "Budget", "Start Date", "Notes" },
                 new[] { "/" + first.Url, "Closed", "999", "2024-05-01", "Imported" },
-                new[] { "/" + second.Url, "", "lots", "", "" }));
+                new[] { "/" + second.Url, "", "lots", "", "" },
+                new[] { "/" + third.Url, "", "5000000", "", "" }));
             first = projects.GetItemById(first.ID);
             Assert.Equal(new object[] { "Closed", 999.0, new DateTime(2024, 5, 1), "Imported" },
                 new object[] { first["Status"], Convert.ToDouble(first["Budget"]), Convert.ToDateTime(first["StartDate"]).Date, first["Notes"] });
             Assert.Equal(budget, projects.GetItemById(second.ID)["Budget"]);  // "lots" is no number: reported, not written
+            Assert.Equal(thirdBudget, projects.GetItemById(third.ID)["Budget"]);  // out of the column's range: left as it was
             Assert.Contains(Farm.Proxy.GetActivityLogEntries("All Actions", null), a => a.Status == "Error" && a.Remarks.Contains("format"));
             Assert.Null(Root.Lists.TryGetList("DORNEMEXLibrary"));
             Assert.EndsWith("/ActivityLog.aspx", HttpContext.Current.Response.RedirectLocation);
@@ -287,11 +292,12 @@ namespace SPOrganizer.Tests
             SPList tasks = Team.Lists["Tasks"];
             SPListItem task = tasks.Items.Cast<SPListItem>().First();
             // The page hands the caller's login (a claims login) to the service, which names the users with its issuer.
+            // dave is in the directory but no user of the site yet: he is added to it.
             // "Reviewer" is no column of Tasks: its cell is left out, not written into the column before it.
             Farm.Open<ImportMetadataPage>("/team" + Layouts + "ImportMetadata.aspx").Import(Sheet.Xlsx(new[] { "URL", "Assigned To", "Reviewer", "Department", "Due Date" },
-                new[] { "/team/" + task.Url, "STANDIN\\alice", "STANDIN\\bob", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "", "Nowhere", "" }));
+                new[] { "/team/" + task.Url, "STANDIN\\dave", "STANDIN\\bob", "Sales", "2025-03-04" }, new[] { "/team/Lists/Tasks", "", "", "Nowhere", "" }));
             task = tasks.GetItemById(task.ID);
-            Assert.Equal("i:0#.w|STANDIN\\alice", new SPFieldUserValueCollection(Team, Convert.ToString(task["AssignedTo"]))[0].User.LoginName);
+            Assert.Equal("i:0#.w|STANDIN\\dave", new SPFieldUserValueCollection(Team, Convert.ToString(task["AssignedTo"]))[0].User.LoginName);
             Assert.Equal(new DateTime(2025, 3, 4), Convert.ToDateTime(task["DueDate"]).Date);
             // "Nowhere" matches no department: every item's lookup is emptied, none points elsewhere.
             Assert.All(tasks.Items.Cast<SPListItem>(), i => Assert.Empty(new SPFieldLookupValueCollection(Convert.ToString(i["Department"]))));
@@ -333,6 +339,14 @@ namespace SPOrganizer.Tests
             Assert.Equal(new[] { "Finance", "Sales" }, titles(page.Search("", new SearchRow("Title", "Eq", "Finance"), new SearchRow("Title", "Eq", "Sales", false))));
             page = Farm.Open<MetadataSearchPage>(Layouts + "MetadataSearch.aspx");
             Assert.Empty(titles(page.Search("", new SearchRow("Title", "Eq", "Finance"), new SearchRow("Title", "Eq", "Sales", true))));
+            // A filter left without a value drops out; the ones around it still apply.
+            page = Farm.Open<MetadataSearchPage>(Layouts + "MetadataSearch.aspx");
+            Assert.Equal(new[] { "Finance", "Sales" }, titles(page.Search("", new SearchRow("Title", "Eq", "Finance"), new SearchRow("Title", "Eq", "", false), new SearchRow("Title", "Eq", "Sales", false))));
+            page = Farm.Open<MetadataSearchPage>(Layouts + "MetadataSearch.aspx");
+            Assert.Equal(new[] { "Website relaunch" }, titles(page.Search("", new SearchRow("Title", "Contains", "relaunch"))));
+            page = Farm.Open<MetadataSearchPage>(Layouts + "MetadataSearch.aspx");
+            string[] notContaining = titles(page.Search("", new SearchRow("Title", "BeginsWith", "S"), new SearchRow("Title", "NotContains", "study")));
+            Assert.True(notContaining.Contains("Sales") && !notContaining.Contains("Sensor study"));
         }
 
         [Theory]
@@ -375,12 +389,15 @@ namespace SPOrganizer.Tests
         public void FilterRowsBecomeTheCamlWhereOfEachSourceList()
         {
             var page = Farm.Open<MergeListsPage>(Layouts + "MergeLists.aspx");
-            page.Controls.Add(new FilterRow("Amount", "Gt", "5")); page.Controls.Add(new FilterRow("Title", "Eq", "y"));
+            page.Controls.Add(new FilterRow("Amount", "Gt", "5")); page.Controls.Add(new FilterRow("Title", "Eq", "y")); page.Controls.Add(new FilterRow("Due", "Eq", "2024-05-01"));
             var rows = page.Controls.OfType<QueryBuildControl>().Select(f => new QueryBuilder { FieldInternalName = f.FieldName, FieldValue = f.FieldValue,
                 OperatorName = f.OperatorValue, IsShownAndOr = f.IsShownAndOr, IsSelectedAndOr = f.IsAndChecked ? CAMLOperator.And : CAMLOperator.Or });
-            string caml = new ListItemQueryGenerator(NewList(Team, "Rates"), rows.ToList()).GetCAMLQuery().Replace("\"", "'");
+            SPList rates = NewList(Team, "Rates");
+            rates.Fields.Add("Due", SPFieldType.DateTime, false);
+            string caml = new ListItemQueryGenerator(rates, rows.ToList()).GetCAMLQuery().Replace("\"", "'");
             Assert.StartsWith("<Where><And><Gt><FieldRef Name='Amount'", caml);
             Assert.Contains("<Eq><FieldRef Name='Title'", caml);
+            Assert.Contains("<Value Type='DateTime'>2024-05-01T00:00:00Z</Value>", caml);  // a date as CAML compares it
         }
     }
 }

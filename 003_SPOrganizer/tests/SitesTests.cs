@@ -224,13 +224,17 @@ namespace SPOrganizer.Tests
         }
 
         [Fact]
-        public void NoTickedWebShowsItsErrorAndCopiesNothing()
+        public void ACopyThatCannotStartShowsItsErrorAndCopiesNothing()
         {
             string src = Source();
             CopySitesPage page = FromSource(src).Into("/sites/src" + name);
             page.Copy();
             Assert.Contains("Please select at least one folder to merge.", page.Response.Output.ToString());
             Assert.Equal(new[] { "team" }, Site(src).RootWeb.Webs.Select(w => w.Name));
+            // A new site collection at an address already taken fails, and the error page says why.
+            page = FromSource(src).Tick(src + "/team").NewSite("src" + name, "STANDIN\\alice", "WSS_Content");
+            page.Copy();
+            Assert.Contains("<h1>Error</h1>", page.Response.Output.ToString());
         }
 
         [Fact]
@@ -287,6 +291,7 @@ namespace SPOrganizer.Tests
             Assert.Equal(3000, db.MaximumSiteCount);
             Farm.Open<ContentDatabasePage>(Layouts + "CreateContentDatabase.aspx").Create(app.Id.ToString(), "", 1500, 3000);
             Assert.DoesNotContain(app.ContentDatabases.Cast<SPContentDatabase>(), d => d.Name == "");
+            Assert.Contains("<h1>Error</h1>", HttpContext.Current.Response.Output.ToString());  // the failure is shown, not passed over
         }
 
         [Fact]

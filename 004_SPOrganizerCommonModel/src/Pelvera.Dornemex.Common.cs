@@ -346,7 +346,7 @@ namespace SPOrganizer.Common.Model
 
                 case SPFieldType.DateTime:
                     DateTime date = DateTime.Parse(_value);
-                    string value = string.Format("<Year/><Month/><Day>{0}</Day>", date.ToString("d"));
+                    string value = SPUtility.CreateISO8601DateTimeFromSystemDateTime(date);
                     return value;
 
                 default:

@@ -205,7 +205,8 @@ namespace DORNEMEX.Service.DataContext
         public static Int64 GetListSize(SPList lst)
         {
             Int64 size = 0;
-            using (SPSite siteCollection = lst.ParentWeb.Site)
+            // The list's site belongs to its web, so it is not disposed here.
+            SPSite siteCollection = lst.ParentWeb.Site;
             {
                 DataTable usageData;
                 if (SPBaseType.DocumentLibrary == lst.BaseType)

@@ -31,11 +31,9 @@ namespace DORNEMEX.Service.Metadata
                             DateTime update = System.DateTime.Now;
                             if (DateTime.TryParse(fieldValue, out update))
                             {
-                                // The server's current local-to-UTC offset is subtracted, treating
-                                // the parsed text as local time. For example, on a server at
-                                // UTC+2, "10:00" becomes 08:00.
-                                TimeSpan timeZonOffset = DateTime.Now - DateTime.UtcNow;
-                                value = update.Subtract(timeZonOffset);
+                                // The parsed local time is written as it is, since the list item
+                                // converts local time to UTC itself.
+                                value = update;
                             }
                             break;
 

@@ -630,13 +630,13 @@ namespace DORNEMEX.Service.Metadata
                             convertedValue = i;
                         break;
                     // GetNumberValue returns null for a value outside the field's range, so such a
-                    // cell is written as 0. A non-numeric cell throws inside GetNumberValue, and
-                    // the catch below returns the raw string. The text round-trips through
-                    // val.ToString() and double.Parse in the same culture, so "2.5" comes back as
-                    // 2.5.
+                    // cell leaves the item's value as it is. A non-numeric cell throws inside
+                    // GetNumberValue, and the catch below returns the raw string. The text
+                    // round-trips through val.ToString() and double.Parse in the same culture, so
+                    // "2.5" comes back as 2.5.
                     case SPFieldType.Number:
                         string _number = GetNumberValue(field);
-                        double number = 0;
+                        object number = updateitem[field.Id];
                         if (_number != null)
                         {
                             number = double.Parse(_number);
@@ -748,7 +748,7 @@ namespace DORNEMEX.Service.Metadata
                         break;
                     case SPFieldType.Currency:
                         string _currency = GetCurrencyValue(field);
-                        double currency = 0;
+                        object currency = updateitem[field.Id];
                         if (_currency != null)
                         {
                             currency = double.Parse(_currency);
@@ -897,7 +897,7 @@ namespace DORNEMEX.Service.Metadata
                         {
                             sourceUser = userName;
                         }
-                        SPUser objUser = web.AllUsers[sourceUser];
+                        SPUser objUser = web.EnsureUser(sourceUser);
                         if (objUser != null)
                         {
                             userColl.Add(new SPFieldUserValue(web, objUser.ID, objUser.Name));

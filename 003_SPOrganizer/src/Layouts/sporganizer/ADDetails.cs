@@ -241,7 +241,7 @@ namespace SPOrganizer.Layouts.sporganizer
         {
             // Points at the RootDSE entry of the given domain controller, which publishes
             // defaultNamingContext.
-            string Root = string.Format(@"LDAP://{0}//rootdse", DomainControllerName);
+            string Root = string.Format(@"LDAP://{0}/rootdse", DomainControllerName);
             string naming = string.Empty;
             DirectoryEntry DomainRoot = GetDomainConnection(Root);
             if (DomainRoot != null)

@@ -411,7 +411,7 @@ namespace SPOrganizer.Layouts.sporganizer
             try
             {
                 // Everything below runs inside the long-operation page, so the grid is read while
-                // that page is shown. The catch here logs only the exception message.
+                // that page is shown. A failure is logged and shown on the error page.
                 SPLongOperation.Begin(delegate(SPLongOperation longOperation)
                 {
 
@@ -478,9 +478,14 @@ namespace SPOrganizer.Layouts.sporganizer
                     longOperation.End(Constants.SITESETTINGSEARCH, SPRedirectFlags.Static | SPRedirectFlags.UseSource, Context, "");
                 });
             }
+            catch (System.Threading.ThreadAbortException)
+            {
+                throw;
+            }
             catch (Exception ex)
             {
                 LoggingService.LogError(Constants.CTYPECREATION, ex.Message);
+                SPUtility.TransferToErrorPage(ex.Message);
             }
         }
 

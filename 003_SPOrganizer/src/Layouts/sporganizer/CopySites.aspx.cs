@@ -160,6 +160,7 @@ namespace SPOrganizer.Layouts.sporganizer
                         ListItem _item1 = new ListItem(sites.Url, sites.ID.ToString());
                         drpDestSite.Items.Add(_item1);
                         drpsrcsite.Items.Add(_item);
+                        sites.Dispose();
                     }
 
 
@@ -175,6 +176,9 @@ namespace SPOrganizer.Layouts.sporganizer
                     var destwebs = (from web in _dwbdsite.AllWebs.Cast<SPWeb>()
                                     select new Tuple<Guid, string, string>(web.ID, web.Url, web.ServerRelativeUrl)
                                         ).ToList();
+                    // Disposing each site also closes the webs opened through it.
+                    _swbdsite.Dispose();
+                    _dwbdsite.Dispose();
 
                     chkSrcWebs.DataSource = srcwebs;
                     chkSrcWebs.DataMember = "Item1";
@@ -210,6 +214,7 @@ namespace SPOrganizer.Layouts.sporganizer
             var srcwebs = (from webs in web.AllWebs.Cast<SPWeb>()
                            select new Tuple<Guid, string, string>(webs.ID, webs.Url, webs.ServerRelativeUrl)
                                ).ToList();
+            web.Dispose();
             chkSrcWebs.DataSource = srcwebs;
             chkSrcWebs.DataMember = "Item1";
             chkSrcWebs.DataTextField = "Item2";
@@ -234,6 +239,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 {
                     ListItem _item = new ListItem(sites.Url, sites.ID.ToString());
                     drpDestSite.Items.Add(_item);
+                    sites.Dispose();
                 }
 
 
@@ -243,6 +249,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 var destwebs = (from web in _site.AllWebs.Cast<SPWeb>()
                                 select new Tuple<Guid, string, string>(web.ID, web.Url, web.ServerRelativeUrl)
                                     ).ToList();
+                _site.Dispose();
 
                 drpDestWebs.DataSource = destwebs;
                 drpDestWebs.DataMember = "Item1";
@@ -267,6 +274,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 {
                     ListItem _item = new ListItem(sites.Url, sites.ID.ToString());
                     drpsrcsite.Items.Add(_item);
+                    sites.Dispose();
                 }
                 //Bind <SPWeb> - Sub sites
                 var _src = new SPSite(drpsrcsite.SelectedItem.Text);
@@ -275,6 +283,7 @@ namespace SPOrganizer.Layouts.sporganizer
                 var srcwebs = (from web in _src.AllWebs.Cast<SPWeb>()
                                select new Tuple<Guid, string, string>(web.ID, web.Url, web.ServerRelativeUrl)
                                    ).ToList();
+                _src.Dispose();
                 chkSrcWebs.DataSource = srcwebs;
                 chkSrcWebs.DataMember = "Item1";
                 chkSrcWebs.DataTextField = "Item2";
@@ -403,11 +412,10 @@ namespace SPOrganizer.Layouts.sporganizer
         protected void btnMerge_OnClick(object sender, EventArgs e)
         {
             // The whole copy request runs inside a long operation so the user sees a wait page,
-            // and End always redirects to the progress page. That happens even when an exception
-            // was caught below, so a failed request still lands on the progress page with only a
-            // log entry.
+            // and End redirects to the progress page. A failure is shown on the error page.
             SPLongOperation.Begin(delegate(SPLongOperation longoperation)
             {
+                SPSite destSiteColl = null, srcSiteColl = null;
                 try
                 {
                     var farm = SPFarm.Local;
@@ -415,8 +423,8 @@ namespace SPOrganizer.Layouts.sporganizer
                     var destWebs = new List<Guid>();
                     // Both site collections are opened by the Guid stored as each dropdown item's
                     // value, not by the URL shown as its text.
-                    var destSiteColl = new SPSite(new Guid(drpDestSite.SelectedValue));
-                    var srcSiteColl = new SPSite(new Guid(drpsrcsite.SelectedValue));
+                    destSiteColl = new SPSite(new Guid(drpDestSite.SelectedValue));
+                    srcSiteColl = new SPSite(new Guid(drpsrcsite.SelectedValue));
                     // Only ticked entries are taken. Each value is a web ID, bound from Item1 of
                     // the source tuples, so the Guid parse below succeeds for every item.
                     var listToTraverse = chkSrcWebs.Items.Cast<ListItem>().Where(item => item.Selected).ToList();
@@ -476,7 +484,7 @@ namespace SPOrganizer.Layouts.sporganizer
                                                          SPContext.Current.Web.CurrentUser.UserToken,
                                                          RadioButtonList1.SelectedIndex,
                                                          rdbPermissionsYes.Checked, rdbViewsYes.Checked, queryValues, listfilterQueries, webfilterQueries, rdbSiteHierarchyYes.Checked);
-                            
+                            _newsite.Dispose();
                         }
                             //to existing site
                         else if (rdbExistingSite.Checked)
@@ -493,18 +501,28 @@ namespace SPOrganizer.Layouts.sporganizer
                                                                         RadioButtonList1.SelectedIndex,
                                                                         rdbPermissionsYes.Checked,
                                                                         rdbViewsYes.Checked, queryValues, listfilterQueries, webfilterQueries, rdbSiteHierarchyYes.Checked);
-
+                            destWeb.Dispose();
                         }
                     }
+                }
+                catch (System.Threading.ThreadAbortException)
+                {
+                    throw;
                 }
                 catch (Exception err)
                 {
                     // Only the exception message is logged; the stack trace and inner exceptions
-                    // are dropped.
+                    // are dropped. The user sees it on the error page.
                     LoggingService.LogError(LoggingCategory.Unknown, err.Message);
+                    SPUtility.TransferToErrorPage(err.Message);
                 }
-                // This runs after the try/catch on purpose, so every path, including the
-                // empty-selection and error paths, ends the long operation.
+                finally
+                {
+                    if (srcSiteColl != null) srcSiteColl.Dispose();
+                    if (destSiteColl != null) destSiteColl.Dispose();
+                }
+                // This runs after the try/catch on purpose, so a request that was started ends
+                // the long operation on the activity log.
                 var url = SPContext.Current.Web.Url + "/_layouts/sporganizer/ActivityLog.aspx";
                 longoperation.End(url);
             });
@@ -521,6 +539,7 @@ namespace SPOrganizer.Layouts.sporganizer
             var destwebs = (from web in _site.AllWebs.Cast<SPWeb>()
                             select new Tuple<Guid, string, string>(web.ID, web.Url, web.ServerRelativeUrl)
                                 ).ToList();
+            _site.Dispose();
 
             drpDestWebs.DataSource = destwebs;
             drpDestWebs.DataMember = "Item1";

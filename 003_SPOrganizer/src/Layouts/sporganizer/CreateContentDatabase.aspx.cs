@@ -161,10 +161,11 @@ namespace SPOrganizer.Layouts.sporganizer
                 {
                     LoggingService.LogError(ApplicationConstants.ProductName, ex.Message);
                     // Failures are recorded three times in the audit service: action, object
-                    // (keyed by the typed database name) and details.
+                    // (keyed by the typed database name) and details, then shown on the error page.
                     proxy.AddActionEntry("DataBase Configuration", "", SPContext.Current.Web.CurrentUser.LoginName, DateTime.UtcNow, ex.Message, "Operation Failure");
                     proxy.AddAuditObjectEntry(txtdbname.Text.Trim(), "", "Security Error - Operation Failure", string.Empty);
                     proxy.AddAuditDetailsEntry("DataBase Configuration", "", "", DateTime.UtcNow, ex.Message, "Operation Failure");
+                    SPUtility.TransferToErrorPage(ex.Message);
                 }
                 longOperation.End("",
                         SPRedirectFlags.CheckUrl |

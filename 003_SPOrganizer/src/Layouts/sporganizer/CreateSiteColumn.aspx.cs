@@ -117,41 +117,44 @@ namespace SPOrganizer.Layouts.sporganizer
 
 
                 // Uses the first list in the lookup dropdown so the column and additional-field
-                // choices are filled on first load. If no list passes the query filter, Items[0]
-                // throws, because there is no empty-list check.
-                SPList lookUplist = web.Lists[drplookuplist.Items[0].Text];
-
-                // The same filter is repeated in drplookuplist_OnSelectedIndexChanged. A field is
-                // offered as a lookup target only if it is visible, not enforced unique, not one
-                // of the resource-named system titles, and not one of the listed multi-value, rich
-                // or computed types. Change both copies together or the first load and a list
-                // change will offer different columns.
-                foreach (SPField field in lookUplist.Fields)
+                // choices are filled on first load. With no list to offer, they stay empty.
+                if (drplookuplist.Items.Count > 0)
                 {
-                    if (field.Title != Resources.comment &&
-                        field.Title != Resources.id &&
-                        field.Title != Resources.title &&
-                        field.Title != Resources.created &&
-                        field.Title != Resources.modified &&
-                        !field.Hidden &&
-                        !field.EnforceUniqueValues &&
-                        field.Type != SPFieldType.User &&
-                        field.Type != SPFieldType.Invalid &&
-                        field.Type != SPFieldType.Lookup &&
-                        field.Type != SPFieldType.Note &&
-                        field.Type != SPFieldType.Choice &&
-                        field.Type != SPFieldType.MultiChoice &&
-                        field.Type != SPFieldType.Attachments &&
-                        field.Type != SPFieldType.Computed &&
-                        field.Type != SPFieldType.Currency &&
-                        field.Type != SPFieldType.URL &&
-                        field.Type != SPFieldType.Boolean)
-                    {
-                        drplookupcolumn.Items.Add(field.Title);
-                        chklookupadditional.Items.Add(field.Title);
-                    }
+                    SPList lookUplist = web.Lists[drplookuplist.Items[0].Text];
 
+                    // The same filter is repeated in drplookuplist_OnSelectedIndexChanged. A field is
+                    // offered as a lookup target only if it is visible, not enforced unique, not one
+                    // of the resource-named system titles, and not one of the listed multi-value, rich
+                    // or computed types. Change both copies together or the first load and a list
+                    // change will offer different columns.
+                    foreach (SPField field in lookUplist.Fields)
+                    {
+                        if (field.Title != Resources.comment &&
+                            field.Title != Resources.id &&
+                            field.Title != Resources.title &&
+                            field.Title != Resources.created &&
+                            field.Title != Resources.modified &&
+                            !field.Hidden &&
+                            !field.EnforceUniqueValues &&
+                            field.Type != SPFieldType.User &&
+                            field.Type != SPFieldType.Invalid &&
+                            field.Type != SPFieldType.Lookup &&
+                            field.Type != SPFieldType.Note &&
+                            field.Type != SPFieldType.Choice &&
+                            field.Type != SPFieldType.MultiChoice &&
+                            field.Type != SPFieldType.Attachments &&
+                            field.Type != SPFieldType.Computed &&
+                            field.Type != SPFieldType.Currency &&
+                            field.Type != SPFieldType.URL &&
+                            field.Type != SPFieldType.Boolean)
+                        {
+                            drplookupcolumn.Items.Add(field.Title);
+                            chklookupadditional.Items.Add(field.Title);
+                        }
+
+                    }
                 }
+
                 PopulateTaxTree();
             }
         }
@@ -518,13 +521,12 @@ namespace SPOrganizer.Layouts.sporganizer
                         if (rdbRequireYes.Checked) isrequired = true;
                         break;
                     case "Note":
-                        // There is no fallback here, unlike the Text case. An empty row-limit box
-                        // throws FormatException, and the whole create is logged as failed.
-                        var maxAvgLineLimit = int.Parse(txtMultilinelimit.Text.Trim());
+                        // An empty row-limit box falls back to 6 lines, the box's own default.
+                        var maxAvgLineLimit = string.IsNullOrEmpty(txtMultilinelimit.Text.Trim()) ? 6 : int.Parse(txtMultilinelimit.Text.Trim());
                         fieldCreationModel = new MultiLineFieldCreation
                         {
                             DefaultValue = string.Empty,
-                            MaxRowLimit = int.Parse(txtMultilinelimit.Text.Trim())
+                            MaxRowLimit = maxAvgLineLimit
                         };
                         if (rdbRequireYes.Checked) isrequired = true;
                         break;
@@ -559,11 +561,10 @@ namespace SPOrganizer.Layouts.sporganizer
                         break;
                     case "Number":
                         // Empty min or max bounds become long.MinValue or long.MaxValue, meaning
-                        // unbounded. An empty default takes min, so with no min it defaults to
-                        // long.MinValue converted to double.
+                        // unbounded. An empty default takes min; with no min there is no default.
                         var min = string.IsNullOrEmpty(txtMin.Text.Trim()) ? long.MinValue : long.Parse(txtMin.Text.Trim());
                         var max = string.IsNullOrEmpty(txtMax.Text.Trim()) ? long.MaxValue : long.Parse(txtMax.Text.Trim());
-                        var defaultValue = string.IsNullOrEmpty(txtNumDefaultValue.Text.Trim()) ? min : double.Parse(txtNumDefaultValue.Text.Trim());
+                        var defaultValue = string.IsNullOrEmpty(txtNumDefaultValue.Text.Trim()) ? (min == long.MinValue ? (double?)null : min) : double.Parse(txtNumDefaultValue.Text.Trim());
                         var decimalvalue = drpdownDecimal.SelectedItem;
                         var decimalCountValue = SPNumberFormatTypes.NoDecimal;
                         if (string.Equals(decimalvalue.Value, "Auto", StringComparison.InvariantCultureIgnoreCase))
@@ -596,10 +597,9 @@ namespace SPOrganizer.Layouts.sporganizer
                         break;
                     case "DateTime":
 
-                        // An empty default date uses the server's local time at the moment of
-                        // creation, not a rule like "today".
+                        // An empty default date leaves the column without a default.
                         var defaultdate = string.IsNullOrEmpty(txtDateDefaultValue.Text.Trim())
-                                            ? System.DateTime.Now
+                                            ? (System.DateTime?)null
                                             : System.DateTime.Parse(txtDateDefaultValue.Text.Trim());
                         fieldCreationModel = new DateTimeFieldCreation
                         {

@@ -562,12 +562,16 @@ namespace SPOrganizer.Layouts.sporganizer
                    
                 }
 
+                catch (System.Threading.ThreadAbortException)
+                {
+                    throw;
+                }
                 catch (Exception ex)
                 {
                     global::SPOrganizer.Common.Model.LoggingService.LogError(GlobalVariable.Category, ex.Message);
+                    SPUtility.TransferToErrorPage(ex.Message);
                 }
-             // This runs after both success and a logged failure, so the user lands on the same
-             // page either way.
+             // A failure is shown on the error page; otherwise the redirect above ends the request.
              string LongOperationURL = SPContext.Current.Web.Url + GlobalVariable.LongOperationURL;
              longoperation.End(LongOperationURL);
             });

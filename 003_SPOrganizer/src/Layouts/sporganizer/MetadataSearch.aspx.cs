@@ -265,20 +265,30 @@ namespace SPOrganizer.Layouts.sporganizer
                     _query = ":" + fldValue + "*";
                     break;
                 case SPOConstants.OPERATOR_CONTAINS:
-                    _query = "=" + fldValue;
+                    _query = ":" + fldValue;
                     break;
                 case SPOConstants.OPERATOR_NOT_CONTAINS:
-                    _query = "-" + fldValue;
+                    _query = ":" + fldValue;
                     break;
                 case SPOConstants.OPERATOR_EXISTS:
                     _query = "*";
                     break;
                 case SPOConstants.OPERATOR_NOT_EXISTS:
-                    _query = "-" + fldValue + "*";
+                    _query = "*";
                     break;
             }
 
             return _query;
+        }
+
+        /// <summary>
+        /// Not-contains and not-exists exclude what the restriction finds, so their minus stands
+        /// before the field name.
+        /// </summary>
+        private string NegationOf(string Operator)
+        {
+            string op = Operator.ToLower();
+            return op == SPOConstants.OPERATOR_NOT_CONTAINS || op == SPOConstants.OPERATOR_NOT_EXISTS ? "-" : "";
         }
 
         /// <summary>
@@ -499,15 +509,17 @@ namespace SPOrganizer.Layouts.sporganizer
                         filterOption = "";
                     if (multiple > 1)
                         // to check search query
-                        singleQuery = " " + filterOption + " " + fldName + ConvertQSToCAMLFormat(Operator);
+                        singleQuery = " " + filterOption + " " + NegationOf(Operator) + fldName + ConvertQSToCAMLFormat(Operator);
                     else
                         // to check search query
-                        singleQuery = "" + fldName + ConvertQSToCAMLFormat(Operator);
+                        singleQuery = "" + NegationOf(Operator) + fldName + ConvertQSToCAMLFormat(Operator);
                     //This line of code is used to append single query                
                     advancedQuery += singleQuery;
                     if (fldValue == "" && Operator.ToLower() != SPOConstants.OPERATOR_EXISTS.ToLower() && Operator.ToLower() != SPOConstants.OPERATOR_NOT_EXISTS.ToLower())
                     {
-                        advancedQuery = string.Empty;
+                        // A filter without its value is left out, and the next one takes its place.
+                        advancedQuery = advancedQuery.Remove(advancedQuery.Length - singleQuery.Length);
+                        multiple -= 1;
                     }
                 }
                 //Check SPContext
@@ -636,15 +648,17 @@ namespace SPOrganizer.Layouts.sporganizer
                         filterOption = "";
                     if (multiple > 1)
                         // to check search query
-                        singleQuery = " " + filterOption + " " + fldName + ConvertQSToCAMLFormat(Operator);
+                        singleQuery = " " + filterOption + " " + NegationOf(Operator) + fldName + ConvertQSToCAMLFormat(Operator);
                     else
                         // to check search query
-                        singleQuery = "" + fldName + ConvertQSToCAMLFormat(Operator);
+                        singleQuery = "" + NegationOf(Operator) + fldName + ConvertQSToCAMLFormat(Operator);
                     //This line of code is used to append single query                
                     advancedQuery += singleQuery;
                     if (fldValue == "" && Operator.ToLower() != SPOConstants.OPERATOR_EXISTS.ToLower() && Operator.ToLower() != SPOConstants.OPERATOR_NOT_EXISTS.ToLower())
                     {
-                        advancedQuery = string.Empty;
+                        // A filter without its value is left out, and the next one takes its place.
+                        advancedQuery = advancedQuery.Remove(advancedQuery.Length - singleQuery.Length);
+                        multiple -= 1;
                     }
                 }
                 Microsoft.Office.Server.Search.Administration.SearchServiceApplicationProxy KBSearchProxy = (Microsoft.Office.Server.Search.Administration.SearchServiceApplicationProxy)Microsoft.Office.Server.Search.Administration.SearchServiceApplicationProxy.GetProxy(Microsoft.SharePoint.SPServiceContext.GetContext(SPContext.Current.Site));

@@ -223,13 +223,12 @@ namespace SPOrganizer.Layouts.sporganizer
                         if (rdbRequireYes.Checked) isrequired = true;
                         break;
                     case SPOrganizer.Common.Model.Constants.MultilineText:
-                        // Unlike the single-line case there is no default here, so an empty row
-                        // limit throws FormatException and nothing is created.
-                        var rowlimitation = int.Parse(txtMultilinelimit.Text.Trim());
+                        // An empty row limit falls back to 6 lines, the box's own default.
+                        var rowlimitation = string.IsNullOrEmpty(txtMultilinelimit.Text.Trim()) ? 6 : int.Parse(txtMultilinelimit.Text.Trim());
                         dispatcherCreation = new MultiLineFieldCreation
                         {
                             DefaultValue = string.Empty,
-                            MaxRowLimit = int.Parse(txtMultilinelimit.Text.Trim())
+                            MaxRowLimit = rowlimitation
 
                         };
                         if (rdbRequireYes.Checked) isrequired = true;
@@ -274,8 +273,8 @@ namespace SPOrganizer.Layouts.sporganizer
                                             : long.Parse(txtMax.Text.Trim());
 
                         // With no default entered the default becomes the minimum; with both min
-                        // and default empty it is Int64.MinValue converted to double.
-                        var ivalue = string.IsNullOrEmpty(txtNumDefaultValue.Text.Trim()) ? min
+                        // and default empty there is no default.
+                        var ivalue = string.IsNullOrEmpty(txtNumDefaultValue.Text.Trim()) ? (min == Int64.MinValue ? (double?)null : min)
                                         : Double.Parse(txtNumDefaultValue.Text.Trim());
 
                         var dropdowndecimalvalue = drpdownDecimal.SelectedItem;
@@ -310,9 +309,8 @@ namespace SPOrganizer.Layouts.sporganizer
                         break;
 
                     case SPOrganizer.Common.Model.Constants.DateAndTime:
-                        // An empty default becomes the server's current local time at the moment
-                        // of the click, not a value recalculated per item.
-                        var datevalue = string.IsNullOrEmpty(txtDateDefaultValue.Text.Trim()) ? DateTime.Now
+                        // An empty default leaves the column without a default.
+                        var datevalue = string.IsNullOrEmpty(txtDateDefaultValue.Text.Trim()) ? (DateTime?)null
                                     : DateTime.Parse(txtDateDefaultValue.Text.Trim());
                         dispatcherCreation = new DateTimeFieldCreation
                         {
