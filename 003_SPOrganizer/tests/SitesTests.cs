@@ -141,6 +141,8 @@ namespace SPOrganizer.Tests
         static SPSite Site(string url) { return new SPSite(Portal.WebApplication.Url.TrimEnd('/') + url); }
         static string[] Titles(SPWeb web) { return web.Lists.Cast<SPList>().Where(l => !l.Hidden).Select(l => l.Title).OrderBy(t => t).ToArray(); }
 
+        static readonly DateTime Due = new DateTime(2024, 5, 1, 10, 0, 0);
+
         /// <summary>A copy of the portal's team web, with a web below it and one more task, in a site collection of its own.</summary>
         string Source()
         {
@@ -166,7 +168,8 @@ namespace SPOrganizer.Tests
             review.Update();
             SPList tasks = team.Lists[team.Lists.Add("Tasks", "", SPListTemplateType.Tasks)];
             tasks.Views.Add("Open", new System.Collections.Specialized.StringCollection { "Title" }, "<Where><IsNotNull><FieldRef Name=\"Title\" /></IsNotNull></Where>", 30, true, false);
-            foreach (var t in new[] { "Collect requirements", "Review budget", "Plan launch" }) { SPListItem i = tasks.AddItem(); i["Title"] = t; i.Update(); }
+            tasks.Fields.Add("Due", SPFieldType.DateTime, false);
+            foreach (var t in new[] { "Collect requirements", "Review budget", "Plan launch" }) { SPListItem i = tasks.AddItem(); i["Title"] = t; i["Due"] = Due; i.Update(); }
             team.Lists.Add("Links", "", SPListTemplateType.Links);
             SPList survey = team.Lists[team.Lists.Add("Feedback", "", SPListTemplateType.Survey)];
             foreach (var t in new[] { "Yes", "No" }) { SPListItem i = survey.AddItem(); i["Title"] = t; i.Update(); }
@@ -196,6 +199,7 @@ namespace SPOrganizer.Tests
             Assert.Equal("i:0#.w|STANDIN\\alice", copy.Owner.LoginName);
             SPWeb team = copy.OpenWeb("/sites/new" + name + "/team"), sub = copy.OpenWeb("/sites/new" + name + "/team/sub");
             Assert.Equal(new[] { "Collect requirements", "Plan launch", "Review budget" }, team.Lists["Tasks"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
+            Assert.All(team.Lists["Tasks"].Items.Cast<SPListItem>(), i => Assert.Equal(Due, Convert.ToDateTime(i["Due"])));  // dates as they were, in any time zone
             Assert.Contains("Links", Titles(team));
             Assert.NotNull(team.Lists["Tasks"].Views["Open"]);
             Assert.Equal(new[] { "No", "Yes" }, team.Lists["Feedback"].Items.Cast<SPListItem>().Select(i => i.Title).OrderBy(t => t));
