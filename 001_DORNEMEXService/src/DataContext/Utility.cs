@@ -141,6 +141,7 @@ namespace DORNEMEX.Service.DataContext
                     siteguid = string.Format("{0} WebId='{1}' OR ", siteguid, item.ID.ToString());
                     siteguid.Trim();
                     siteguid = GetSubSitesGuid(item, siteguid);
+                    item.Dispose();
                 }
             }
             return siteguid.Trim();
